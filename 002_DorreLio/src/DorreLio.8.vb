@@ -144,7 +144,7 @@ Partial Public Class DorreLio
 
                     ' The initial end estimate is the reading date plus 35 days. Example: a
                     ' reading on the 1st of a 31-day month gives the 5th of the month after next.
-                    Data_End = DateAdd(DateInterval.Day, 35, Leitura)
+                    Data_End = DateAdd(DateInterval.Day, 35, CDate(Leitura))
 
                     ' Return values of these three calls are not checked, so the file is deleted
                     ' even if one of them fails. The order here is compare, then view, then
@@ -357,7 +357,7 @@ Partial Public Class DorreLio
 
                             Dim Data_End As DateTime
 
-                            Data_End = DateAdd(DateInterval.Day, 35, Leitura)
+                            Data_End = DateAdd(DateInterval.Day, 35, CDate(Leitura))
 
                             Atualiza_Spl_Compare(ClienteID, SpLCompareID, EquipamentoID, SupplySerial, Leitura, Leitura, SupplyPageCounter, SupplyPageCounter, 5, Data_End, SupplyLoad, SupplyLoad, 0, SuprimentoItemID, SuprimentoTipoID, SupplyColor)
                             Insere_Spl_View(ClienteID, SpLCompareID, EquipamentoID, SupplySerial, Leitura, Leitura, SupplyPageCounter, SupplyPageCounter, 5, Data_End, SupplyLoad, SupplyLoad, 0, SuprimentoItemID, SuprimentoTipoID, SupplyColor)
