@@ -309,6 +309,7 @@ Public Class TorneRoMetricaSpl
                             End If
 
                         Next
+                        FechaConexao()
 
                         ' After a full pass the next tick comes an hour later, unless the hour
                         ' check below drops the interval to 30 seconds.
