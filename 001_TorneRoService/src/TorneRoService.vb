@@ -85,7 +85,7 @@ Public Class TorneRoService
                             Dim FileInv As New ArrayList
                             Dim FileCnt As New ArrayList
                             Dim FileSrv As New ArrayList
-                            Dim RevendaArray As String() = ListR(Posicao).ToString.Split("\"c)
+                            Dim RevendaArray As String() = ListR(Posicao).ToString.Split("\"c, "/"c)
                             Dim Revenda As String = RevendaArray(RevendaArray.Count - 1)
                             FileInv.Clear()
                             FileCnt.Clear()
@@ -1371,7 +1371,7 @@ Public Class TorneRoService
                     End If
                     Dim List As ArrayList = New ArrayList
                     List.Clear()
-                    List.AddRange(Directory.GetFiles(PathApt, Contador.ToUpper & "*.xml"))
+                    List.AddRange(Directory.GetFiles(PathApt, Contador.ToUpper & "_????-??-??.xml"))
                     List.Sort()
                     If List.Count > 0 Then
                         Dim _Valor As Integer = 0

@@ -511,7 +511,7 @@ Partial Public Class DorreLio
             command.Parameters.AddWithValue("@ClienteID", ClienteID)
             command.Parameters.AddWithValue("@Spl_Control_ID", Spl_Control_ID)
             command.Parameters.AddWithValue("@EquipamentoID", EquipamentoID)
-            command.Parameters.AddWithValue("@Spl_Serial", Spl_Serial)
+            command.Parameters.AddWithValue("@Spl_Serial", SupplySerial)
             command.Parameters.AddWithValue("@Spl_First_Date", Spl_First_Date)
             command.Parameters.AddWithValue("@Spl_Last_Date", Spl_Last_Date)
             command.Parameters.AddWithValue("@Spl_First_Count", Spl_First_Count)

@@ -121,7 +121,7 @@ Partial Public Class DorreLio
         Dim y As Integer
         Trace.TraceLog("TorneRoSupplyService_Proc", "Carregando diretorios de Revendas...", TraceWrite)
         For y = 0 To Discos.Count - 1
-            Dim Dir = Discos(y).Split("\")
+            Dim Dir = Discos(y).Split("\"c, "/"c)
             ' A reseller is skipped when a file named like its folder exists under IGNORAR. For
             ' example, IGNORAR\abc skips PROC\abc. A folder with that name does not count, because
             ' File.Exists is False for directories.
@@ -134,8 +134,8 @@ Partial Public Class DorreLio
         For w = 0 To Revendas.Count - 1
             Trace.TraceLog("TorneRoSupplyService_Proc", "================================================================================", TraceWrite)
             Trace.TraceLog("TorneRoSupplyService_Proc", "Processando a revenda " & Revendas(w), True)
-            ' The lower-cased name is used for the path, the connection and the log file names.
-            ' Logs of progress and timing keep the folder's own case.
+            ' The lower-cased name is used for the connection and the log file names.
+            ' The path and the logs of progress and timing keep the folder's own case.
             Revenda = Revendas(w).ToString.ToLower()
             Dim Inicio As DateTime = DateTime.Now
             Dim Fila_Load As New ArrayList
@@ -143,7 +143,7 @@ Partial Public Class DorreLio
             Trace.TraceLog("TorneRoSupplyService_Proc", "Carregando leituras...", TraceWrite)
             ' A three-letter extension pattern in Directory.GetFiles also matches longer
             ' extensions that start with it, such as .volx.
-            Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revenda, "*.vol"))
+            Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revendas(w), "*.vol"))
             If Fila_Load.Count > 0 Then
                 Trace.TraceLog("TorneRoSupplyService_Proc", Fila_Load.Count & " leituras para processar", True)
                 Trace.TraceLog("TorneRoSupplyService_Proc", "Abrindo conexão...", TraceWrite)
@@ -205,7 +205,7 @@ Partial Public Class DorreLio
         Dim y As Integer
         Trace.TraceLog("TorneRoSupplyService_Proc", "Carregando diretorios de Revendas...", TraceWrite)
         For y = 0 To Discos.Count - 1
-            Dim Dir = Discos(y).Split("\")
+            Dim Dir = Discos(y).Split("\"c, "/"c)
             If File.Exists(DiscoRoot & "\IGNORAR\" & Dir(Dir.Count - 1)).Equals(False) Then
                 Revendas.Add(Dir(Dir.Count - 1))
                 Trace.TraceLog("TorneRoSupplyService_Proc", Dir(Dir.Count - 1), TraceWrite)
@@ -221,7 +221,7 @@ Partial Public Class DorreLio
             Fila_Load.Clear()
             Trace.TraceLog("TorneRoSupplyService_Proc", "Carregando leituras...", TraceWrite)
             ' This pattern also matches extensions that start with xml, such as .xmlx.
-            Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revenda, "*.xml"))
+            Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revendas(w), "*.xml"))
             If Fila_Load.Count > 0 Then
                 Trace.TraceLog("TorneRoSupplyService_Proc", Fila_Load.Count & " leituras para processar", True)
                 Trace.TraceLog("TorneRoSupplyService_Proc", "Abrindo conexão...", TraceWrite)

@@ -181,7 +181,7 @@ namespace DocPjaDataProc
         private static bool DentroDaPasta(string pastaBase, string caminho)
         {
             string raiz = System.IO.Path.GetFullPath(pastaBase + @"\");
-            if (!raiz.EndsWith(@"\"))
+            if (!raiz.EndsWith(@"\") && !raiz.EndsWith("/"))
                 raiz += @"\";
             string completo = System.IO.Path.GetFullPath(caminho);
             return completo.Length > raiz.Length && completo.StartsWith(raiz, StringComparison.OrdinalIgnoreCase);

@@ -554,11 +554,11 @@ Public Class TorneRoDistribuicao
                         End Try
 
 
-                        My.Computer.FileSystem.DeleteFile(file)
-                        Trace.TraceLog("Distribuidor_INV", "Arquivo excluido!", Me.WriteLog)
 
 
                     Next
+                    My.Computer.FileSystem.DeleteFile(file)
+                    Trace.TraceLog("Distribuidor_INV", "Arquivo excluido!", Me.WriteLog)
                 Catch ex As Exception
                     ArquivosProcessadosErro = ArquivosProcessadosErro + 1
                     Trace.TraceLog("Distribuidor_Inv_Error", "Falha ao ler arquivo de inventário " & file & ". " & ex.Message, True)
@@ -1062,6 +1062,7 @@ Public Class TorneRoDistribuicao
                     Dim REVENDA As String = FileX(0)
                     Dim SaidaSrv As String = Me.MPS & "\" & REVENDA & "\" & System.IO.Path.GetFileNameWithoutExtension(file) & ".xml"
                     If Not IsInsideFolder(Me.MPS, SaidaSrv) Then Throw New IOException("Caminho fora do diretório de destino: " & SaidaSrv)
+                    Directory.CreateDirectory(Path.GetDirectoryName(SaidaSrv))
 
                     Dim fs As New FileStream(file, FileMode.Open, FileAccess.Read)
                     Dim decryptor As ICryptoTransform = desencryption.CreateDecryptor()

@@ -232,7 +232,7 @@ Public Class TorneRoEventos
             Folders.Clear()
             Dim Dir As String
             For Each Dir In Directory.GetDirectories(discProc & "\PROC")
-                Dim Arr() As String = Dir.Split("\")
+                Dim Arr() As String = Dir.Split("/")
                 ' Only the last path segment, the client folder name, is kept.
                 Folders.Add(Arr(Arr.Count - 1))
             Next
@@ -430,7 +430,7 @@ Public Class TorneRoEventos
             TraceLog("TorneRoEventos", "Conexão ok!", GravarTrace)
             TraceLog("TorneRoEventos", logs.Count & " logs de eventos para processar", True)
             Dim TmpDB1 As Date = Date.Now
-            For Each Xml In logs
+            For Each Xml As String In logs
                 TraceLog("TorneRoEventos", "Lendo evento " & Xml, True)
                 ' Metadados is one shared table. Clearing it per file keeps the previous file's
                 ' rows from being inserted again.
@@ -588,7 +588,7 @@ Public Class TorneRoEventos
             Dim Arr() As String
             Dim Banco As String
             For Each Dir In Directory.GetDirectories(discProc & "\PROC")
-                Arr = Dir.Split("\")
+                Arr = Dir.Split("/")
                 Banco = Arr(Arr.Count - 1)
                 Try
                     TraceLog("TorneRoEventosClear", "Efetuando limpeza de logs de evento em " & Banco, GravarTrace)

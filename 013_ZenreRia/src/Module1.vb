@@ -84,7 +84,7 @@ Module Module1
                     Dim aINVFiles As New ArrayList
                     Dim aCNTFiles As New ArrayList
                     Dim aAGTFiles As New ArrayList
-                    Dim aPath As String() = aDirs_ac(i_ac).ToString.Split("\")
+                    Dim aPath As String() = aDirs_ac(i_ac).ToString.Split("\"c, "/"c)
                     ' The reseller name is the last segment of the folder path.
                     Dim Revenda As String = aPath(aPath.Count - 1)
                     aINVFiles.Clear()
@@ -1020,7 +1020,7 @@ Module Module1
 
                     Dim aXMLFiles As New ArrayList
                     aXMLFiles.Clear()
-                    aXMLFiles.AddRange(System.IO.Directory.GetFiles(Caminho, Contador.ToUpper & "*.xml"))
+                    aXMLFiles.AddRange(System.IO.Directory.GetFiles(Caminho, Contador.ToUpper & "_????-??-??.xml"))
                     ' Day files are named COUNTER_yyyy-MM-dd.xml, so after sorting by name the
                     ' last entry is the most recent day. Changing the date format in CompletePath
                     ' changes which file is taken as the last point.

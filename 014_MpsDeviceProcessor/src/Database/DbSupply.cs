@@ -997,7 +997,7 @@ namespace MpsDeviceProcessor.Database
                         supply.dateEnd = dr["spl_date_end"] == DBNull.Value ? DateTime.MinValue : Convert.ToDateTime(dr["spl_date_end"]);
                         supply.firstCount = dr["spl_first_count"] == DBNull.Value ? 0 : Convert.ToInt32(dr["spl_first_count"]);
                         supply.lastCount = dr["spl_last_count"] == DBNull.Value ? 0 : Convert.ToInt32(dr["spl_last_count"]);
-                        supply.coverage = dr["spl_coverage"] == DBNull.Value ? 0.0 : double.Parse(dr["spl_coverage"] as string ?? "0");
+                        supply.coverage = dr["spl_coverage"] == DBNull.Value ? 0.0 : double.Parse(dr["spl_coverage"].ToString() ?? "0");
                         supply.levelIn = dr["spl_level_in"] == DBNull.Value ? 0 : Convert.ToInt32(dr["spl_level_in"]);
                         supply.level = dr["spl_level"] == DBNull.Value ? 0 : Convert.ToInt32(dr["spl_level"]);
                         supply.printedPages = dr["spl_printed_pages"] == DBNull.Value ? 0 : Convert.ToInt32(dr["spl_printed_pages"]);

@@ -103,7 +103,7 @@ namespace MpsDeviceProcessor.Services
                     }
 
                     // Remove processed items from the queue table (bulk)
-                    if (processIdList.Count > 0 && Global.Config.queueReaderMode == Global.QueueReaderMode.QueueTable &&
+                    if (processIdList.Count > 0 && Global.Config.queueReaderMode == Global.ReaderMode.database &&
                         dbAgent.DeleteQueueAgentList(processIdList))
                     {
                         processedCount += processIdList.Count;

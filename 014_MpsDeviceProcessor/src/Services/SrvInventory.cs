@@ -248,7 +248,7 @@ namespace MpsDeviceProcessor.Services
                         // stay queued.
                         if
                         (
-                            Config.queueReaderMode == ProcessingMode.normal &&
+                            Config.queueReaderMode == ReaderMode.database &&
                             dbInventory.DeleteQueueInventoryList(queueListToDelete)
                         )
                         {

@@ -104,7 +104,7 @@ namespace MpsDeviceProcessor.Services
                     {
                         if
                         (
-                            Config.queueReaderMode == ProcessingMode.normal &&
+                            Config.queueReaderMode == ReaderMode.database &&
                             dbPrinterEvent.DeleteQueuePrinterEventList(queueListToDelete)
                         )
                         {

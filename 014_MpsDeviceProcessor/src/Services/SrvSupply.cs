@@ -442,6 +442,7 @@ namespace MpsDeviceProcessor.Services
                 supplyData.receivedSupply.idClient = deviceData.idClient;
                 supplyData.receivedSupply.idDevice = deviceData.idDevice;
                 supplyData.receivedSupply.idDeviceModel = deviceData.deviceIdModel;
+                supplyData.receivedSupply.idStock = deviceData.deviceIdStock;
 
                 MaterialType material = dbSupply.GetMaterialType(supplyData.receivedSupply);
 
@@ -685,7 +686,7 @@ namespace MpsDeviceProcessor.Services
             return result;
         }
 
-        public async Task<List<Amazon.SQS.Model.Message>> ReadSqsMessages()
+        public async Task<List<Amazon.SQS.Model.Message>> ReadSqsMessages(bool volumeControl = false)
         {
             Log log = new Log();
             var result = new List<Amazon.SQS.Model.Message> ();
@@ -696,7 +697,7 @@ namespace MpsDeviceProcessor.Services
 
                 var request = new ReceiveMessageRequest
                 {
-                    QueueUrl = Config.sqsReaderSupplyUrl,
+                    QueueUrl = volumeControl ? Config.sqsReaderSupplyVolumeUrl : Config.sqsReaderSupplyUrl,
                     MaxNumberOfMessages = Config.sqsReaderMaxNumberOfMessages,  // Quantidade de mensagens a processar por vez
                     WaitTimeSeconds = Config.sqsReaderSecondsToWaitMessages  // Tempo de espera para polling longo
                 };
@@ -763,7 +764,7 @@ namespace MpsDeviceProcessor.Services
             return result;
         }
 
-        public async Task DeleteSqsMessages(List<Amazon.SQS.Model.Message> messageList)
+        public async Task DeleteSqsMessages(List<Amazon.SQS.Model.Message> messageList, bool volumeControl = false)
         {
             Log log = new Log();
 
@@ -771,7 +772,7 @@ namespace MpsDeviceProcessor.Services
             // requires.
             var request = new DeleteMessageBatchRequest
             {
-                QueueUrl = Config.sqsReaderSupplyUrl,
+                QueueUrl = volumeControl ? Config.sqsReaderSupplyVolumeUrl : Config.sqsReaderSupplyUrl,
                 Entries = messageList.Select((msg, idx) => new DeleteMessageBatchRequestEntry
                 {
                     Id = idx.ToString(),
