@@ -144,6 +144,7 @@ Partial Public Class DorreLio
             ' A three-letter extension pattern in Directory.GetFiles also matches longer
             ' extensions that start with it, such as .volx.
             Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revendas(w), "*.vol"))
+            Fila_Load.Sort()
             If Fila_Load.Count > 0 Then
                 Trace.TraceLog("TorneRoSupplyService_Proc", Fila_Load.Count & " leituras para processar", True)
                 Trace.TraceLog("TorneRoSupplyService_Proc", "Abrindo conexão...", TraceWrite)
@@ -222,6 +223,7 @@ Partial Public Class DorreLio
             Trace.TraceLog("TorneRoSupplyService_Proc", "Carregando leituras...", TraceWrite)
             ' This pattern also matches extensions that start with xml, such as .xmlx.
             Fila_Load.AddRange(Directory.GetFiles(DiscoRoot & "\PROC\" + Revendas(w), "*.xml"))
+            Fila_Load.Sort()
             If Fila_Load.Count > 0 Then
                 Trace.TraceLog("TorneRoSupplyService_Proc", Fila_Load.Count & " leituras para processar", True)
                 Trace.TraceLog("TorneRoSupplyService_Proc", "Abrindo conexão...", TraceWrite)
