@@ -443,7 +443,7 @@ namespace MpsDeviceProcessor
             }
 
             List<Task> tasks = new List<Task>();
-            for (int index = 0; index < Config.sqsReaderCounterThreads; index++)
+            for (int index = 0; index < Config.sqsReaderSupplyVolumeThreads; index++)
             {
                 int thread = index + 1;
                 _ = Task.Run(() => SupplyVolumeSqsProcessor(thread));
@@ -456,15 +456,15 @@ namespace MpsDeviceProcessor
         {
             try
             {
-                log.Add(LogType.info, $"CounterThread: {thread:D2} iniciada", nameof(SupplyVolumeSqsProcessor));
+                log.Add(LogType.info, $"SupplyVolumeThread: {thread:D2} iniciada", nameof(SupplyVolumeSqsProcessor));
 
-                SrvCounter srvCounter = new ();
+                SrvSupply srvSupply = new ();
 
                 while (!Config.GlobalCancellationToken.IsCancellationRequested)
                 {
                     try
                     {
-                        List<Message> messageList = await srvCounter.ReadSqsMessages();
+                        List<Message> messageList = await srvSupply.ReadSqsMessages(true);
                         if ((messageList == null) || (messageList.Count == 0))
                         {
                             await Task.Delay(TimeSpan.FromSeconds(Config.sqsReaderSecondsToWaitMessages), Config.GlobalCancellationToken);
@@ -472,16 +472,15 @@ namespace MpsDeviceProcessor
                         }
 
                         Stopwatch stopwatch = Stopwatch.StartNew();
-                        List<Counter> counterList = await srvCounter.DeserializeSqsMessages(messageList);
+                        List<Supply> supplyList = await srvSupply.DeserializeSqsMessages(messageList);
 
-                        // This loop reads and processes counter messages through SrvCounter.
-                        if (counterList.Count > 0)
-                            srvCounter.Process(counterList, false);
+                        if (supplyList.Count > 0)
+                            srvSupply.Process(supplyList, true);
 
-                        await srvCounter.DeleteSqsMessages(messageList);
+                        await srvSupply.DeleteSqsMessages(messageList, true);
 
                         stopwatch.Stop();
-                        log.Add(LogType.statistic, $"CounterThread: {thread:D2} processou {counterList.Count} contadores em {stopwatch.ElapsedMilliseconds / 1000} seg", nameof(SupplyVolumeSqsProcessor));
+                        log.Add(LogType.statistic, $"SupplyVolumeThread: {thread:D2} processou {supplyList.Count} suprimentos por volume em {stopwatch.ElapsedMilliseconds / 1000} seg", nameof(SupplyVolumeSqsProcessor));
                     }
                     catch (Exception ex)
                     {
