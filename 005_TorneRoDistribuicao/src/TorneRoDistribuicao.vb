@@ -1131,7 +1131,7 @@ Public Class TorneRoDistribuicao
 
             For Each folder In FolderCollection
                 Try
-                    If Directory.GetFiles(folder, "*.mps").Count.Equals(0) Then
+                    If Directory.GetFiles(folder, "*.mps").Count.Equals(0) AndAlso Directory.GetFiles(folder, "*.cpja").Count.Equals(0) Then
                         My.Computer.FileSystem.DeleteDirectory(folder, FileIO.DeleteDirectoryOption.DeleteAllContents)
                         QtdExcluidos = QtdExcluidos + 1
                     Else

@@ -121,8 +121,11 @@ Public Class DistribuicaoTests
         Dim s = Servico("t005-clean")
         File.WriteAllText(Entrada("INV_1.mps"), "")
         Directory.CreateDirectory(Path.Combine(Pasta, "DIST", "TEMP", "VAZIA", "SUB"))
+        ' A package holding only print jobs still has something to process.
+        Directory.CreateDirectory(Path.Combine(Pasta, "DIST", "TEMP", "REV_PJA_2"))
+        File.WriteAllText(Path.Combine(Pasta, "DIST", "TEMP", "REV_PJA_2", "PJA_2.cpja"), "")
         s.Cleaner_DIST_Sub()
-        Assert.Equal({"REV_MPS_1"}, Directory.GetDirectories(Path.Combine(Pasta, "DIST", "TEMP")).Select(Function(d) Path.GetFileName(d)))
+        Assert.Equal({"REV_MPS_1", "REV_PJA_2"}, Directory.GetDirectories(Path.Combine(Pasta, "DIST", "TEMP")).Select(Function(d) Path.GetFileName(d)).OrderBy(Function(d) d))
     End Sub
 
 End Class
