@@ -232,7 +232,7 @@ Public Class TorneRoEventos
             Folders.Clear()
             Dim Dir As String
             For Each Dir In Directory.GetDirectories(discProc & "\PROC")
-                Dim Arr() As String = Dir.Split("/")
+                Dim Arr() As String = Dir.Split("\"c, "/"c)
                 ' Only the last path segment, the client folder name, is kept.
                 Folders.Add(Arr(Arr.Count - 1))
             Next
@@ -588,7 +588,7 @@ Public Class TorneRoEventos
             Dim Arr() As String
             Dim Banco As String
             For Each Dir In Directory.GetDirectories(discProc & "\PROC")
-                Arr = Dir.Split("/")
+                Arr = Dir.Split("\"c, "/"c)
                 Banco = Arr(Arr.Count - 1)
                 Try
                     TraceLog("TorneRoEventosClear", "Efetuando limpeza de logs de evento em " & Banco, GravarTrace)
