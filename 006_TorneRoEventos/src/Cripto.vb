@@ -6,16 +6,12 @@ Imports System.Text
 Public Class Cripto
 
     Public Shared Sub DecryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal key As String)
-        Dim desencryption As New DESCryptoServiceProvider()
-        desencryption.Key = ASCIIEncoding.ASCII.GetBytes(Left(key, 8))
-        desencryption.IV = ASCIIEncoding.ASCII.GetBytes(Left(key, 8))
-        Using fs As New IO.FileStream(inputFile, IO.FileMode.Open, IO.FileAccess.Read)
-            Using crypStream As New CryptoStream(fs, desencryption.CreateDecryptor(), CryptoStreamMode.Read)
-                Dim texto As String = New IO.StreamReader(crypStream).ReadToEnd
-                IO.File.WriteAllText(outputFile, texto)
-            End Using
+        Dim chave As Byte() = ASCIIEncoding.ASCII.GetBytes(Left(key, 8))
+        Using desencryption As New DESCryptoServiceProvider(),
+              fs As New IO.FileStream(inputFile, IO.FileMode.Open, IO.FileAccess.Read),
+              crypStream As New CryptoStream(fs, desencryption.CreateDecryptor(chave, chave), CryptoStreamMode.Read)
+            IO.File.WriteAllText(outputFile, New IO.StreamReader(crypStream).ReadToEnd)
         End Using
-        desencryption.Dispose()
     End Sub
 
 End Class
