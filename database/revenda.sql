@@ -360,7 +360,7 @@ CREATE TABLE IF NOT EXISTS `spl_history` (
   `cor_material` VARCHAR(45) NOT NULL,
   `producao_total` INT NOT NULL,
   `media_material` INT NOT NULL,
-  `media_cobertura` DECIMAL(3,2) NOT NULL,
+  `media_cobertura` DECIMAL(5,2) NOT NULL,
   `media_dias` INT NOT NULL,
   `paginas_hora` INT NOT NULL,
   `proc` DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,

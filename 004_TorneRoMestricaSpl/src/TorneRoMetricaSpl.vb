@@ -30,7 +30,7 @@ Public Class TorneRoMetricaSpl
   `cor_material` VARCHAR(45) NOT NULL,
   `producao_total` INT NOT NULL,
   `media_material` INT NOT NULL,
-  `media_cobertura` DECIMAL(3,2) NOT NULL,
+  `media_cobertura` DECIMAL(5,2) NOT NULL,
   `media_dias` INT NOT NULL,
   `paginas_hora` INT NOT NULL,
   `proc` DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
@@ -386,7 +386,7 @@ FROM
  spl_view.spl_first_date AS DATA_ENTRADA,
  spl_change.date_change AS DATA_TROCA,
  DATEDIFF(spl_change.date_change,spl_view.spl_first_date) AS DIAS,
- CEIL((spl_view.spl_printed_pages/DATEDIFF(spl_change.date_change,spl_view.spl_first_date))/24) As PAGINAS_HORA
+ CEIL((spl_view.spl_printed_pages/GREATEST(DATEDIFF(spl_change.date_change,spl_view.spl_first_date),1))/24) As PAGINAS_HORA
 FROM
  spl_change
 INNER JOIN spl_view ON spl_view.id=spl_change.id_change AND spl_change.status IS NULL AND spl_view.spl_printed_pages>0 AND spl_view.spl_coverage <101
