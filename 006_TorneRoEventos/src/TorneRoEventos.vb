@@ -487,7 +487,7 @@ Public Class TorneRoEventos
                         TraceLog("TorneRoEventos", "Eventos carregados!", GravarTrace)
                         'Processo de inserção/atualização de eventos no banco
                         'Como não é possível apagar todos os eventos do arquivo de configuração, o agente lê os eventos e envia o evento indicando NO-EVT, para que o TorneRo possa limpar os eventos antigos da base
-                        If QtdEvt.Equals(1) And EvtXml.SelectSingleNode("EVT").SelectSingleNode("DESCRIPTION_1").InnerText.Equals("NO-EVT") Then
+                        If QtdEvt.Equals(1) AndAlso EvtXml.SelectSingleNode("EVT").SelectSingleNode("DESCRIPTION_1").InnerText.Equals("NO-EVT") Then
                             'Em caso de NO-EVT, significa que o dispositivo já não possui eventos. Os antigos serão eliminados do banco
                             TraceLog("TorneRoEventos", "Este é um evento sinalizando que não há eventos!", GravarTrace)
                             Dim TmpDB4 As Date = Date.Now

@@ -66,12 +66,14 @@ Public Class EventosTests
         Preparar("t006-noevt")
         Executa(Banco, "INSERT INTO eventos (id_cliente, id_equipamento, data_proc) VALUES (1, 1, NOW()), (1, 1, NOW()), (1, 2, NOW())")
         Evtz("T006EVT_S1_2.evtc", "S1", "NO-EVT")
+        Evtz("T006EVT_S2_2.evtc", "S2")
         Evtz("T006EVT_S9_1.evtc", "S9", "Toner baixo")
         Using s As New Servico
             s.Rotina()
         End Using
         Assert.Equal(0, Eventos("id_equipamento=1"))
-        Assert.Equal(1, Eventos())
+        ' EVENTOS 0 clears S2's row as well.
+        Assert.Equal(0, Eventos())
         Assert.Empty(Directory.GetFiles(Pasta, "*.xml", SearchOption.AllDirectories))
     End Sub
 
