@@ -21,11 +21,11 @@ public class DatabaseModeTests
         Execute(Partner, "INSERT INTO agentes (cliente, hostname, os) VALUES ('ACME', 'PC0', 'Old')");
         Execute(Queue, "INSERT INTO mps_queue_agents (partner, customer, reading_at, host, os, ip) VALUES "
             + "('t014_rev', 'ACME', '2024-05-02 10:00', 'PC0', 'Linux', '10.0.0.9'), ('t014_rev', 'ACME', '2024-05-02 10:00', 'PC1', 'Win', '10.0.0.5'),"
-            + "('t014_rev', 'NOBODY', '2024-05-02 10:00', 'PC2', 'Win', ''), ('t014_none', 'ACME', '2024-05-02 10:00', 'PC3', 'Win', '')");
+            + "('t014_rev', 'ACME', '2024-05-02 11:00', 'PC1', 'Win11', '10.0.0.6'), ('t014_rev', 'NOBODY', '2024-05-02 10:00', 'PC2', 'Win', ''), ('t014_none', 'ACME', '2024-05-02 10:00', 'PC3', 'Win', '')");
 
-        Assert.Equal(4, new SrvAgent().Process(new DbAgent().GetQueueList(Config.agentRegistriesToProcess)));
+        Assert.Equal(5, new SrvAgent().Process(new DbAgent().GetQueueList(Config.agentRegistriesToProcess)));
 
-        Assert.Equal("PC0 Linux,PC1 Win", Scalar(Partner, "SELECT GROUP_CONCAT(hostname, ' ', os ORDER BY hostname) FROM agentes"));
+        Assert.Equal("PC0 Linux,PC1 Win11", Scalar(Partner, "SELECT GROUP_CONCAT(hostname, ' ', os ORDER BY hostname) FROM agentes"));
         Assert.Equal("0", Scalar(Queue, "SELECT COUNT(*) FROM mps_queue_agents"));
     }
 

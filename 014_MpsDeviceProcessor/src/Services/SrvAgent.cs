@@ -53,7 +53,13 @@ namespace MpsDeviceProcessor.Services
                                 if (validateResult == ValidateResult.error)
                                     processIdList.Add(data.id);
                                 else if (validateResult == ValidateResult.add)
-                                    addList.Add(data);
+                                {
+                                    // A host already queued for insert in this batch is applied as an update
+                                    if (addList.Any(x => x.client == data.client && x.host == data.host))
+                                        updateList.Add(data);
+                                    else
+                                        addList.Add(data);
+                                }
                                 else if (validateResult == ValidateResult.update)
                                     updateList.Add(data);
                                 else if (validateResult == ValidateResult.delete)
@@ -134,7 +140,7 @@ namespace MpsDeviceProcessor.Services
                     DbAgent dbAgent = new DbAgent();
 
                     // Existence is checked once per entry against the database, not against this
-                    // batch, so two readings of a new host in one batch both land in addList.
+                    // batch; Process routes later readings of a new host to the update list.
                     if (dbAgent.Exists(data.client, data.host, data.partner))
                         result = ValidateResult.update;
                     else
