@@ -65,16 +65,20 @@ public class DatabaseModeTests
     }
 
     [Fact]
-    public void Supply_ReadingAfterViewOnly_KeepsTheViewsCoverage()
+    public void Supply_ReadingAfterViewOnly_KeepsTheViewsCoverage_BlendsTheHistoryDaysIntoTheEndDate()
     {
         Setup();
+        Execute(Partner, "INSERT INTO spl_history (id_equipamento, qtd_troca, tipo_material, cor_material, producao_total, media_material, media_cobertura, media_dias, paginas_hora) "
+            + "VALUES (1, 1, 'toner', 'black', 3000, 3000, 5, 10, 10)");
         Execute(Partner, "INSERT INTO spl_view (id_cliente, spl_control_id, id_equipamento, spl_first_date, spl_last_date, spl_date_end, spl_first_count, spl_last_count, spl_coverage, spl_level_in, spl_level, spl_id_item) "
             + "VALUES (1, 5, 1, '2024-05-01 08:00', '2024-05-01 08:00', '2024-06-01', 1000, 2000, 12.5, 80, 50, 1)");
         Execute(Queue, string.Format(Rows, "mps_queue_supply") + "('t014_rev', 'ACME', '2024-05-02 10:00', 'SER1', 'toner', 'black', 2500, 50, 1)");
 
         new SrvSupply().Process(new DbSupply().GetQueueList(1, Config.supplyRegistriesToProcess, false), false);
 
-        Assert.Equal("12.5", Scalar(Partner, "SELECT CONCAT(spl_coverage) FROM spl_compare"));
+        // 600 pages left at 57 pages/h give 10 h; the history ends 10 days after the first date,
+        // 214 h after the reading; the 50/50 blend gives 112 h.
+        Assert.Equal("12.5 2024-05-07 02:00:00", Scalar(Partner, "SELECT CONCAT(spl_coverage, ' ', spl_date_end) FROM spl_compare"));
     }
 
     [Fact]

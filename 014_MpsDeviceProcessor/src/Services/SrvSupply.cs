@@ -644,7 +644,7 @@ namespace MpsDeviceProcessor.Services
 
                         if (averageDays > 0)
                         {
-                            DateTime firstTime = supplyData.receivedSupply.firstDate.AddHours(averageDays);
+                            DateTime firstTime = supplyData.receivedSupply.firstDate.AddDays(averageDays);
 
                             int historyHours = (int)(firstTime - supplyData.receivedSupply.lastDate).TotalHours;
 
