@@ -851,7 +851,7 @@ Public Class TorneRoService
             Return True
         End If
         'Validação de data insert/update
-        If CDate(Leitura) > DataMinima And CDate(Leitura) <= DataMaxima Then
+        If Leitura > DataMinima And Leitura <= DataMaxima Then
             Try
                 Dim DeviceID As Integer
                 Dim ValorAnterior As Integer
@@ -879,10 +879,10 @@ Public Class TorneRoService
                 'Processando inventario de contadores
                 If DeviceID > 0 And Ativa.Equals("a") Then
                     'Convertendo data para efetuar pesquisa BETWEEN
-                    Dim __Leitura As String
-                    __Leitura = Format(Leitura, "yyyy-MM-dd") + " 00:00:00"
-                    Dim __Leitura2 As String
-                    __Leitura2 = Format(Leitura, "yyyy-MM-dd") + " 23:59:59"
+                    Dim Leitura_Ini As String
+                    Leitura_Ini = Format(Leitura, "yyyy-MM-dd") + " 00:00:00"
+                    Dim Leitura_Fim As String
+                    Leitura_Fim = Format(Leitura, "yyyy-MM-dd") + " 23:59:59"
                     'Definição das variaveis para comparação
                     Dim UpdateOrInsert As String = "NADA"
                     Dim ContId As Integer = 0
@@ -893,8 +893,8 @@ Public Class TorneRoService
                     command = New MySqlCommand(sqlCommand, conn)
                     command.Parameters.AddWithValue("@DeviceID", DeviceID)
                     command.Parameters.AddWithValue("@Descricao", Contador.Trim)
-                    command.Parameters.AddWithValue("@Dta_Ini", __Leitura)
-                    command.Parameters.AddWithValue("@Dta_Fim", __Leitura2)
+                    command.Parameters.AddWithValue("@Dta_Ini", Leitura_Ini)
+                    command.Parameters.AddWithValue("@Dta_Fim", Leitura_Fim)
                     DataReader = command.ExecuteReader
                     If DataReader.HasRows Then
                         While DataReader.Read
@@ -935,7 +935,7 @@ Public Class TorneRoService
                         TimerB = DateTime.Now
                         DiffA = TimerB.Subtract(TimerA)
                         Log.TraceLog(Revenda & "_" & Serial & "_Contador", "Tempo de consulta na operação INSERT SELECT MAX: " & DiffA.TotalMilliseconds.ToString, TraceWrite)
-                        If ValorAnterior > 0 And Valor < ValorAnterior And CDate(Leitura) > Banco_Contador Then
+                        If ValorAnterior > 0 And Valor < ValorAnterior And Leitura > Banco_Contador Then
                             Dim CurrentMod As Integer = (Valor / ValorAnterior) * 100
                             If CurrentMod < 71 Then
                                 Log.TraceLog("TorneRoService", "O contador atual representa " & CurrentMod & "% em relação ao ultimo contador para o serial: " & Serial & " | Cliente: " & Cliente & " | Revenda: " & Revenda, TraceWrite)
@@ -958,7 +958,7 @@ Public Class TorneRoService
                         command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                         command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                         command.Parameters.AddWithValue("@Contador", Valor)
-                        command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                        command.Parameters.AddWithValue("@Data", Leitura)
                         command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                         command.Parameters.AddWithValue("@DeviceId", DeviceID)
                         command.ExecuteNonQuery()
@@ -979,7 +979,7 @@ Public Class TorneRoService
                     End If
 
                     If UpdateOrInsert.Equals("UPDATE") Then 'UPDATE/INSERT Contadores 2016-08-24
-                        If CDate(Leitura) > Banco_Contador And Valor < ContValue Then
+                        If Leitura > Banco_Contador And Valor < ContValue Then
                             Dim CurrentMod As Integer = (Valor / ContValue) * 100
                             If CurrentMod < 71 Then
                                 Log.TraceLog("TorneRoService", "O contador atual representa " & CurrentMod & "% em relação ao ultimo contador para o serial: " & Serial & " | Cliente: " & Cliente & " | Revenda: " & Revenda, TraceWrite)
@@ -1002,17 +1002,17 @@ Public Class TorneRoService
                                 command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                                 command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                                 command.Parameters.AddWithValue("@Contador", Valor)
-                                command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                                command.Parameters.AddWithValue("@Data", Leitura)
                                 command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                                 command.Parameters.AddWithValue("@DeviceId", DeviceID)
                                 command.ExecuteNonQuery()
                             End If
                         End If
-                        If CDate(Leitura) > Banco_Contador And Valor >= ContValue Then
+                        If Leitura > Banco_Contador And Valor >= ContValue Then
                             Log.TraceLog("TorneRoService", "Atualizando o contador ID: " & ContId & " do Equipamento: " & Serial & " ID: " & DeviceID & " | Cliente: " & Cliente & " | Revenda: " & Revenda, TraceWrite)
                             sqlCommand = "UPDATE contador SET data=@Leitura, contador=@Valor WHERE id_contador=@RegId"
                             command = New MySqlCommand(sqlCommand, conn)
-                            command.Parameters.AddWithValue("@Leitura", CDate(Leitura))
+                            command.Parameters.AddWithValue("@Leitura", Leitura)
                             command.Parameters.AddWithValue("@Valor", Valor)
                             command.Parameters.AddWithValue("@RegId", ContId)
                             command.ExecuteNonQuery()
@@ -1107,10 +1107,10 @@ Public Class TorneRoService
         Dim DataMaxima As Date = DateTime.Now.AddDays(1)
         Dim Banco_Contador As Date
         'Validação de data insert/update
-        If CDate(Leitura) > DataMinima And CDate(Leitura) <= DataMaxima Then
+        If Leitura > DataMinima And Leitura <= DataMaxima Then
             Try
-                Dim Data_Banco As Date
-                Data_Banco = Leitura
+                Dim Data_Arquivo As Date
+                Data_Arquivo = Leitura
                 Dim ID As Integer = 0
                 Dim Action As String = ""
                 sqlCommand = "SELECT * FROM agentes WHERE cliente = @Cliente and hostname = @Host and dominio = @Domain"
@@ -1124,7 +1124,7 @@ Public Class TorneRoService
                         ID = DataReader("id").ToString
                         Banco_Contador = DataReader("leitura").ToString
                     End While
-                    If Data_Banco > Banco_Contador Then
+                    If Data_Arquivo > Banco_Contador Then
                         Action = "UPDATE"
                     End If
                 Else
@@ -1188,7 +1188,7 @@ Public Class TorneRoService
             Return True
         End If
         'Validação de data insert/update
-        If CDate(Leitura) > DataMinima And CDate(Leitura) <= DataMaxima Then
+        If Leitura > DataMinima And Leitura <= DataMaxima Then
             Try
                 Dim DeviceID As Integer
                 Dim Ativa As String = ""
@@ -1230,10 +1230,10 @@ Public Class TorneRoService
                         _Valor = _Doc.SelectSingleNode("MPS").ChildNodes(1).InnerText
                         If DateDiff(DateInterval.Minute, Data_Banco, Leitura) > 239 Then
                             'Method InsertThe DataUpdate Day Here
-                            Dim ResultDasshboardClass = Reproc_Dashboard(Format(Leitura, "yyyy-MM-dd"))
+                            Dim ResultadoDashboard = Reproc_Dashboard(Format(Leitura, "yyyy-MM-dd"))
                             Log.TraceLog("TorneRoService_DashUpdate", "Apontamento de data para reprocessamento de dashboard para revenda: " & Revenda & " Cliente: " & Cliente, TraceWrite)
                             Log.TraceLog("TorneRoService_DashUpdate", "Resultado: ", TraceWrite)
-                            If _Valor > 0 And Valor < _Valor And CDate(Leitura) > Data_Banco Then
+                            If _Valor > 0 And Valor < _Valor And Leitura > Data_Banco Then
                                 Dim CurrentMod As Integer = (Valor / _Valor) * 100
                                 If CurrentMod < 71 Then
                                     Log.TraceLog("TorneRoService", "O contador atual representa " & CurrentMod & "% em relação ao ultimo contador para o serial: " & Serial & " | Cliente: " & Cliente & " | Revenda: " & Revenda, TraceWrite)
@@ -1247,7 +1247,7 @@ Public Class TorneRoService
                             command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                             command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                             command.Parameters.AddWithValue("@Contador", Valor)
-                            command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                            command.Parameters.AddWithValue("@Data", Leitura)
                             command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                             command.Parameters.AddWithValue("@DeviceId", DeviceID)
                             command.ExecuteNonQuery()
@@ -1262,7 +1262,7 @@ Public Class TorneRoService
                                 command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                                 command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                                 command.Parameters.AddWithValue("@Contador", Valor)
-                                command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                                command.Parameters.AddWithValue("@Data", Leitura)
                                 command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                                 command.Parameters.AddWithValue("@DeviceId", DeviceID)
                                 command.ExecuteNonQuery()
@@ -1276,7 +1276,7 @@ Public Class TorneRoService
                         command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                         command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                         command.Parameters.AddWithValue("@Contador", Valor)
-                        command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                        command.Parameters.AddWithValue("@Data", Leitura)
                         command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                         command.Parameters.AddWithValue("@DeviceId", DeviceID)
                         command.ExecuteNonQuery()
@@ -1322,7 +1322,7 @@ Public Class TorneRoService
             Return True
         End If
         'Validação de data insert/update
-        If CDate(Leitura) > DataMinima And CDate(Leitura) <= DataMaxima Then
+        If Leitura > DataMinima And Leitura <= DataMaxima Then
             Try
                 Dim DeviceID As Integer
                 Dim Ativa As String = ""
@@ -1381,10 +1381,10 @@ Public Class TorneRoService
                         _Valor = _Doc.SelectSingleNode("MPS").ChildNodes(1).InnerText
                         If DateDiff(DateInterval.Minute, Data_Banco, Leitura) > 239 Then
                             'Method InsertThe DataUpdate Day Here
-                            Dim ResultDasshboardClass = Reproc_Dashboard(Format(Leitura, "yyyy-MM-dd"))
+                            Dim ResultadoDashboard = Reproc_Dashboard(Format(Leitura, "yyyy-MM-dd"))
                             Log.TraceLog("TorneRoService_DashUpdate", "Apontamento de data para reprocessamento de dashboard para revenda: " & Revenda & " Cliente: " & Cliente, TraceWrite)
                             Log.TraceLog("TorneRoService_DashUpdate", "Resultado: ", TraceWrite)
-                            If _Valor > 0 And Valor < _Valor And CDate(Leitura) > Data_Banco Then
+                            If _Valor > 0 And Valor < _Valor And Leitura > Data_Banco Then
                                 Dim CurrentMod As Integer = (Valor / _Valor) * 100
                                 If CurrentMod < 71 Then
                                     Log.TraceLog("TorneRoService", "O contador atual representa " & CurrentMod & "% em relação ao ultimo contador para o serial: " & Serial & " | Cliente: " & Cliente & " | Revenda: " & Revenda, TraceWrite)
@@ -1398,7 +1398,7 @@ Public Class TorneRoService
                             command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                             command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                             command.Parameters.AddWithValue("@Contador", Valor)
-                            command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                            command.Parameters.AddWithValue("@Data", Leitura)
                             command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                             command.Parameters.AddWithValue("@DeviceId", DeviceID)
                             command.ExecuteNonQuery()
@@ -1413,7 +1413,7 @@ Public Class TorneRoService
                                 command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                                 command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                                 command.Parameters.AddWithValue("@Contador", Valor)
-                                command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                                command.Parameters.AddWithValue("@Data", Leitura)
                                 command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                                 command.Parameters.AddWithValue("@DeviceId", DeviceID)
                                 command.ExecuteNonQuery()
@@ -1427,7 +1427,7 @@ Public Class TorneRoService
                         command.Parameters.AddWithValue("@Descricao", Contador.Trim)
                         command.Parameters.AddWithValue("@Tipo", Tipo.Trim)
                         command.Parameters.AddWithValue("@Contador", Valor)
-                        command.Parameters.AddWithValue("@Data", CDate(Leitura))
+                        command.Parameters.AddWithValue("@Data", Leitura)
                         command.Parameters.AddWithValue("@ClienteId", Cliente_ID)
                         command.Parameters.AddWithValue("@DeviceId", DeviceID)
                         command.ExecuteNonQuery()
