@@ -130,7 +130,7 @@ Module Module1
                                         Dim INV_Serial As String = docINV.SelectSingleNode("MPS").ChildNodes(5).InnerText
                                         Dim INV_FW As String = docINV.SelectSingleNode("MPS").ChildNodes(6).InnerText
                                         Dim INV_UpTime As String = docINV.SelectSingleNode("MPS").ChildNodes(7).InnerText
-                                        Dim INV_Mode As String = docINV.SelectSingleNode("MPS").ChildNodes(8).InnerText
+                                        Dim INV_Status As String = docINV.SelectSingleNode("MPS").ChildNodes(8).InnerText
                                         Dim INV_Local As String = docINV.SelectSingleNode("MPS").ChildNodes(9).InnerText
                                         Dim INV_Contato As String = docINV.SelectSingleNode("MPS").ChildNodes(10).InnerText
                                         Dim INV_Endereco As String = docINV.SelectSingleNode("MPS").ChildNodes(11).InnerText
@@ -191,7 +191,7 @@ Module Module1
                                                     ' discarded, and the file is removed. False, a
                                                     ' database failure, keeps it for the next cycle. A
                                                     ' model id of zero or less also keeps it.
-                                                    If Inventario_Equipamento_Valida_Origem(INV_Revenda, INV_Cliente, rtnCliente, rtnModel, INV_Brand, INV_Modelo, INV_Serial, INV_Leitura, INV_FW, INV_UpTime, INV_Mode, INV_Local, INV_Contato, INV_Endereco, INV_Host, INV_Color, INV_Type, INV_Origem, HostAgent).Equals(True) Then
+                                                    If Inventario_Equipamento_Valida_Origem(INV_Revenda, INV_Cliente, rtnCliente, rtnModel, INV_Brand, INV_Modelo, INV_Serial, INV_Leitura, INV_FW, INV_UpTime, INV_Status, INV_Local, INV_Contato, INV_Endereco, INV_Host, INV_Color, INV_Type, INV_Origem, HostAgent).Equals(True) Then
                                                         File.Delete(aINVFiles(i_INV))
                                                     End If
                                                 End If
@@ -442,7 +442,7 @@ Module Module1
     Public Function Cadastro_Modelos(ByVal Modelo As String, ByVal Brand As String, ByVal Revenda As String) As Integer
         Log.TraceLog("TorneRoService", "Iniciando a função Cadastro_Modelos para Revenda: " & Revenda & " | Modelo: " & Modelo & " | Brand: " & Brand, TraceWrite)
         Try
-            Dim _return As Integer = -1
+            Dim _id_fabricante As Integer = -1
             Dim _id_modelo As Integer = -1
 
             Log.TraceLog("TorneRoService", "Verificando se o fabricante " & Brand & " está cadastrado", TraceWrite)
@@ -453,10 +453,10 @@ Module Module1
 
             If DataReader.HasRows Then
                 While DataReader.Read
-                    _return = CType(DataReader.Item("id_fabricante").ToString(), Int32)
+                    _id_fabricante = CType(DataReader.Item("id_fabricante").ToString(), Int32)
                 End While
                 DataReader.Close()
-                Log.TraceLog("TorneRoService", "ID para o fabricante " & Brand & ": " & _return, TraceWrite)
+                Log.TraceLog("TorneRoService", "ID para o fabricante " & Brand & ": " & _id_fabricante, TraceWrite)
             Else
                 DataReader.Close()
                 Log.TraceLog("TorneRoService", "Fabricante " & Brand & " não está cadastrado. Iniciando o cadastro...", TraceWrite)
@@ -473,18 +473,18 @@ Module Module1
                 DataReader = command.ExecuteReader
                 If DataReader.HasRows Then
                     While DataReader.Read
-                        _return = CType(DataReader.Item("id_fabricante").ToString(), Int32)
+                        _id_fabricante = CType(DataReader.Item("id_fabricante").ToString(), Int32)
                     End While
                     DataReader.Close()
-                    Log.TraceLog("TorneRoService", "ID para o fabricante " & Brand & ": " & _return, TraceWrite)
+                    Log.TraceLog("TorneRoService", "ID para o fabricante " & Brand & ": " & _id_fabricante, TraceWrite)
                 Else
                     DataReader.Close()
                     Log.TraceLog("TorneRoService", "Não foi localizado ID para " & Brand, TraceWrite)
-                    _return = -1
+                    _id_fabricante = -1
                 End If
             End If
             ' The model step runs only with a manufacturer id; otherwise _id_modelo keeps -1.
-            If _return > 0 Then
+            If _id_fabricante > 0 Then
                 Log.TraceLog("TorneRoService", "Verificando se o modelo " & Modelo & " está cadastrado", TraceWrite)
                 sqlCommand = "SELECT * FROM modelo WHERE modelo = @Modelo"
                 command = New MySqlCommand(sqlCommand, conn)
@@ -501,7 +501,7 @@ Module Module1
                     Log.TraceLog("TorneRoService", "Modelo " & Modelo & " não está cadastrado. Iniciando o cadastro...", TraceWrite)
                     sqlCommand = "INSERT INTO modelo(id_fabricante, modelo, imagem) VALUES(@BrandID, @Modelo, @Imagem)"
                     command = New MySqlCommand(sqlCommand, conn)
-                    command.Parameters.AddWithValue("@BrandID", _return)
+                    command.Parameters.AddWithValue("@BrandID", _id_fabricante)
                     command.Parameters.AddWithValue("@Modelo", Modelo)
                     command.Parameters.AddWithValue("@Imagem", "imagem")
                     command.ExecuteNonQuery()
@@ -559,7 +559,7 @@ Module Module1
 
             If DataReader.HasRows Then
                 While DataReader.Read
-                    Cliente_Status = CType(DataReader.Item("status").ToString(), String)
+                    Cliente_Status = DataReader.Item("status").ToString()
                     _return = CType(DataReader.Item("id_cliente").ToString(), Int32)
                 End While
                 DataReader.Close()
@@ -1188,10 +1188,9 @@ Module Module1
                 xmlWrite.Close()
                 Return True
             Catch ex As Exception
-                Dim _return As Boolean = False
                 Log.TraceLog("TorneRoService", "Falha ao escrever XML de apontamento", True)
                 Log.TraceLog("TorneRoService", ex.StackTrace, True)
-                Return _return
+                Return False
             End Try
         Else
             Log.TraceLog("TorneRoService", "Arquivo " & FileName & " possui valor do contador igual a 0", TraceWrite)
@@ -1206,25 +1205,25 @@ Module Module1
     ''' </summary>
     Public Function Reproc_Dashboard(ByVal Dia As String) As String
         Try
-            Dim _return As String = String.Empty
+            Dim comando As String = String.Empty
             sqlCommand = "SELECT * FROM dashboard_update WHERE dia = @dia"
             command = New MySqlCommand(sqlCommand, conn)
             command.Parameters.AddWithValue("@dia", Dia)
             DataReader = command.ExecuteReader
             If DataReader.HasRows Then
-                _return = "update"
+                comando = "update"
             Else
-                _return = "insert"
+                comando = "insert"
             End If
             DataReader.Close()
-            If _return.Equals("update") Then
+            If comando.Equals("update") Then
                 sqlCommand = "UPDATE dashboard_update SET dia=@dia, status=@status WHERE dia=@dia"
                 command = New MySqlCommand(sqlCommand, conn)
                 command.Parameters.AddWithValue("@dia", Dia)
                 command.Parameters.AddWithValue("@status", "N")
                 command.ExecuteNonQuery()
             End If
-            If _return.Equals("insert") Then
+            If comando.Equals("insert") Then
                 sqlCommand = "INSERT INTO dashboard_update (dia, status) VALUES (@dia, @status)"
                 command = New MySqlCommand(sqlCommand, conn)
                 command.Parameters.AddWithValue("@dia", Dia)
@@ -1352,7 +1351,7 @@ Module Module1
     ''' </summary>
     Public Function Contadores_Producao(ByVal ID_Cliente As Integer, ByVal ID_Equip As Integer, ByVal Desc As String, ByVal Tipo As String, ByVal DataHora As DateTime, ByVal Contador As Integer) As String
         Try
-            Dim _return As String = String.Empty
+            Dim comando As String = String.Empty
             sqlCommand = "SELECT * FROM contador_prod WHERE cliente_id_cliente=@Cliente AND equipamento_id_equipamento=@Equip AND descricao=@Descr"
             command = New MySqlCommand(sqlCommand, conn)
             command.Parameters.AddWithValue("@Cliente", ID_Cliente)
@@ -1360,12 +1359,12 @@ Module Module1
             command.Parameters.AddWithValue("@Descr", Desc)
             DataReader = command.ExecuteReader
             If DataReader.HasRows Then
-                _return = "update"
+                comando = "update"
             Else
-                _return = "insert"
+                comando = "insert"
             End If
             DataReader.Close()
-            If _return.Equals("update") Then
+            If comando.Equals("update") Then
                 sqlCommand = "UPDATE contador_prod SET tipo=@Tipo, " & _
                         "contador=@Contador, data=@Data WHERE cliente_id_cliente=@ClienteId AND equipamento_id_equipamento=@DeviceId AND descricao=@Descricao"
                 command = New MySqlCommand(sqlCommand, conn)
@@ -1377,7 +1376,7 @@ Module Module1
                 command.Parameters.AddWithValue("@DeviceId", ID_Equip)
                 command.ExecuteNonQuery()
             End If
-            If _return.Equals("insert") Then
+            If comando.Equals("insert") Then
                 sqlCommand = "INSERT INTO contador_prod (descricao, tipo, contador, data, cliente_id_cliente, equipamento_id_equipamento) VALUES " & _
                         "(@Descricao, @Tipo, @Contador, @Data, @ClienteId, @DeviceId)"
                 command = New MySqlCommand(sqlCommand, conn)
