@@ -184,7 +184,7 @@ NextINF:
 #Region "REGISTER_LOG"
 
 
-    Sub Register_Log(Processo As String, Revenda As String, Value1 As Integer, Value2 As Integer, Cliente As String)
+    Sub Register_Log(Processo As String, Revenda As String, Total As Integer, Posicao As Integer, Cliente As String)
 
         ' Only every 201st call writes. Calls 1 to 200 just count up, and call 201 resets the
         ' counter and writes. A given progress or end-of-pass call may therefore never reach the
@@ -207,8 +207,8 @@ NextINF:
             objTextWriter.WriteElementString("PROC", Processo)
             objTextWriter.WriteElementString("REVENDA", Revenda)
             objTextWriter.WriteElementString("CLIENTE", Cliente)
-            objTextWriter.WriteElementString("2PROC", Value1)
-            objTextWriter.WriteElementString("PROC", Value2)
+            objTextWriter.WriteElementString("2PROC", Total)
+            objTextWriter.WriteElementString("PROC", Posicao)
             objTextWriter.WriteElementString("TIME", Format(Date.Now, "yyyy-MM-dd HH:mm:ss"))
 
 
@@ -266,7 +266,7 @@ NextINF:
         ' Slashes are removed so a type like "Drum/Photoconductor" stays a single file name. A
         ' second reading with the same day, load value, reseller, client, device, type and colour
         ' overwrites the first.
-        Dim NomeArquivo As String = Format(Data, "yyyyMMdd") & "-" & returnValue(SupplyLoad) & "-" & Revenda.ToUpper & "-" & Cliente.ToUpper & "-" & DeviceSerial.Trim & "-" & SupplyType.Replace("/", "") & "-" & SupplyColor.Replace("/", "") & ".xml"
+        Dim NomeArquivo As String = Format(Data, "yyyyMMdd") & "-" & Complemento_Carga(SupplyLoad) & "-" & Revenda.ToUpper & "-" & Cliente.ToUpper & "-" & DeviceSerial.Trim & "-" & SupplyType.Replace("/", "") & "-" & SupplyColor.Replace("/", "") & ".xml"
 
         Try
             Dim objTextWriter As New XmlTextWriter(CaminhoSob(DiscoRoot & "\PROC", PastaRevenda & "\" & NomeArquivo), Nothing)

@@ -330,7 +330,7 @@ Partial Public Class DorreLio
     ''' twice.
     ''' </summary>
     Public Function Set_Item_Life_ID() As Int32
-        Dim x As New Random()
+        Dim Aleatorio As New Random()
         Dim SplID As Int32
         Dim SplBd As Int32
         Dim IDselect As String
@@ -342,7 +342,7 @@ Partial Public Class DorreLio
         Try
             ' Random.Next excludes the upper bound, so IDs fall from 1000000000 to 1999999999 and
             ' always have ten digits.
-            SplID = x.Next(1000000000, 2000000000)
+            SplID = Aleatorio.Next(1000000000, 2000000000)
 
             SplBd = SplID
             ' SplBd acts as the loop flag. It is set to 0 only when the lookup finds no row for
@@ -379,7 +379,7 @@ Partial Public Class DorreLio
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, ex.Message, True)
             ' On any database error, a new ID from the same range is returned without being
             ' checked against or written to spl_control_id.
-            SplID = x.Next(1000000000, 2000000000)
+            SplID = Aleatorio.Next(1000000000, 2000000000)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Liberando sem consulta o ITEM LIFE ID " & SplID & " para este suprimento", True)
         End Try
 

@@ -550,9 +550,7 @@ Partial Public Class DorreLio
 
             End If
 
-            Dim timer As String = Tempo_Exec(TimerBegin)
-
-            Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ID retornado: " & LastID & " (" & timer & ")", TraceWrite)
+            Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ID retornado: " & LastID & " (" & Tempo_Exec(TimerBegin) & ")", TraceWrite)
 
             ' On the part-number-change path this is still 0, not the reassigned row's id.
             Return LastID

@@ -60,9 +60,7 @@ Partial Public Class DorreLio
 
             End If
 
-            Dim time_spent As String = Tempo_Exec(timer_proc)
-
-            Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ID retornado: " & ID & " (" & time_spent & ")", TraceWrite)
+            Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ID retornado: " & ID & " (" & Tempo_Exec(timer_proc) & ")", TraceWrite)
 
             LastID = ID
 
@@ -80,7 +78,7 @@ Partial Public Class DorreLio
     ''' throwing.
     ''' </summary>
     Public Function Registra_Troca(ChangeID As Integer, Spl_Last_Date As Date, Origem As String, EstoqueID As Integer, SuprimentoItemID As Integer, Spl_Data_Leitura_Novo_Material As Date) As Boolean
-        Dim LastID As Boolean
+        Dim Registrado As Boolean
         Try
 
             Trace.TraceLog("TorneRoSupplyService_Registro_Troca_" & Revenda.ToUpper, "Registrando troca em spl_change", True)
@@ -109,13 +107,13 @@ Partial Public Class DorreLio
             ' even though the spl_change row is already written.
             Validacao_Trocas(ChangeID)
 
-            LastID = True
+            Registrado = True
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_Registro_Troca_" & Revenda.ToUpper, "Falha ao registrar troca Registra_Troca()", True)
             Trace.TraceLog("TorneRoSupplyServicTorneRoSupplyService_Registro_Troca_e_Registro_Troca" & Revenda.ToUpper, ex.Message, True)
-            LastID = False
+            Registrado = False
         End Try
-        Return LastID
+        Return Registrado
     End Function
 
     ''' <summary>
@@ -123,7 +121,7 @@ Partial Public Class DorreLio
     ''' follows.
     ''' </summary>
     Public Function Registra_Troca_2021_01_31(ChangeID As Integer, Spl_Last_Date As Date, Origem As String, EstoqueID As Integer, SuprimentoItemID As Integer) As Boolean
-        Dim LastID As Boolean
+        Dim Registrado As Boolean
         Try
 
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Registrando troca em spl_change", TraceWrite)
@@ -144,13 +142,13 @@ Partial Public Class DorreLio
 
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Troca registrada!", TraceWrite)
 
-            LastID = True
+            Registrado = True
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Falha ao registrar troca Registra_Troca()", True)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, ex.Message, True)
-            LastID = False
+            Registrado = False
         End Try
-        Return LastID
+        Return Registrado
     End Function
 
     ''' <summary>
@@ -216,11 +214,11 @@ Partial Public Class DorreLio
 
                 ' 0.05 is the same factor Cobertura applies to the used volume, which keeps
                 ' remaining pages consistent with the coverage figure.
-                Dim Spl_vol_paginas021 As Double = Supply_Volume * 0.05
+                Dim Spl_vol_paginas As Double = Supply_Volume * 0.05
                 ' A coverage of 0 makes this Infinity, or NaN when the volume is also 0.
                 ' Converting that to Integer throws OverflowException, and the catch then returns
                 ' Spl_Date_End. Example: 10 / (5 / 100) = 200 pages.
-                Dim Spl_Pages_Remaining As Integer = Spl_vol_paginas021 / (Cobertura / 100)
+                Dim Spl_Pages_Remaining As Integer = Spl_vol_paginas / (Cobertura / 100)
                 Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Paginas restantes com cobertura " & Cobertura & ": " & Spl_Pages_Remaining, TraceWrite)
 
                 ' Verificação de requisitos

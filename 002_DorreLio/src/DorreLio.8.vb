@@ -119,19 +119,19 @@ Partial Public Class DorreLio
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Nivel Leitura: " & SupplyLoad, TraceWrite)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Data Leitura: " & Leitura, TraceWrite)
 
-            Dim ImpressoraID As Integer
+            Dim SplViewID As Integer
 
             ' A replacement is registered only when this returns an ID above 0. Otherwise the file
             ' is left in place.
-            ImpressoraID = Ultima_Leitura_SplView(SuprimentoItemID, EquipamentoID, Spl_Last_Date, Spl_Last_Count, Spl_Coverage, Spl_Date_End, Spl_Printed_Pages)
+            SplViewID = Ultima_Leitura_SplView(SuprimentoItemID, EquipamentoID, Spl_Last_Date, Spl_Last_Count, Spl_Coverage, Spl_Date_End, Spl_Printed_Pages)
 
-            If ImpressoraID > 0 Then
+            If SplViewID > 0 Then
 
                 Dim Estoque_Serial_Del As String
 
                 Estoque_Serial_Del = Debita_Estoque(SuprimentoItemID, EstoqueID)
 
-                If Registra_Troca(ImpressoraID, Spl_Last_Date, Estoque_Serial_Del, EstoqueID, SuprimentoItemID, Leitura).Equals(True) Then
+                If Registra_Troca(SplViewID, Spl_Last_Date, Estoque_Serial_Del, EstoqueID, SuprimentoItemID, Leitura).Equals(True) Then
 
                     Dim SpLCompareID As Integer
 
@@ -339,17 +339,17 @@ Partial Public Class DorreLio
                     Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Nivel Leitura: " & SupplyLoad, TraceWrite)
                     Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Data Leitura: " & Leitura, TraceWrite)
 
-                    Dim ImpressoraID As Integer
+                    Dim SplViewID As Integer
 
-                    ImpressoraID = Ultima_Leitura_SplView(SuprimentoItemID, EquipamentoID, Spl_Last_Date, Spl_Last_Count, Spl_Coverage, Spl_Date_End, Spl_Printed_Pages)
+                    SplViewID = Ultima_Leitura_SplView(SuprimentoItemID, EquipamentoID, Spl_Last_Date, Spl_Last_Count, Spl_Coverage, Spl_Date_End, Spl_Printed_Pages)
 
-                    If ImpressoraID > 0 Then
+                    If SplViewID > 0 Then
 
                         Dim Estoque_Serial_Del As String
 
                         Estoque_Serial_Del = Debita_Estoque(SuprimentoItemID, EstoqueID)
 
-                        If Registra_Troca(ImpressoraID, Spl_Last_Date, Estoque_Serial_Del, EstoqueID, SuprimentoItemID, Leitura).Equals(True) Then
+                        If Registra_Troca(SplViewID, Spl_Last_Date, Estoque_Serial_Del, EstoqueID, SuprimentoItemID, Leitura).Equals(True) Then
 
                             Dim SpLCompareID As Integer
 

@@ -325,18 +325,18 @@ Partial Public Class DorreLio
     ''' as a three-digit string. Example: 25 gives "075", 95 gives "005" and 100 gives "000". Values
     ''' below 1 give "100", and values above 100 give "000".
     ''' </summary>
-    Public Function returnValue(ByVal SupplyLoad As Integer) As String
-        Dim tempCalc As Integer = 100 - SupplyLoad
+    Public Function Complemento_Carga(ByVal SupplyLoad As Integer) As String
+        Dim Complemento As Integer = 100 - SupplyLoad
 
         If SupplyLoad < 1 Then
             Return "100"
         ElseIf SupplyLoad > 100 Then
             Return "000"
         Else
-            If tempCalc < 10 Then
-                Return "00" & tempCalc.ToString
+            If Complemento < 10 Then
+                Return "00" & Complemento.ToString
             Else
-                Return "0" & tempCalc.ToString
+                Return "0" & Complemento.ToString
             End If
         End If
     End Function
