@@ -73,7 +73,6 @@ namespace DocPjaDataProc
                     // Any I/O error, such as a locked file, is dropped, so logging never stops the
                     // caller.
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
                     ProjectData.ClearProjectError();
                 }
             }
@@ -123,7 +122,6 @@ namespace DocPjaDataProc
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 ProjectData.ClearProjectError();
             }
         }
@@ -166,7 +164,6 @@ namespace DocPjaDataProc
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 ProjectData.ClearProjectError();
                 return -1;
             }
@@ -225,10 +222,9 @@ namespace DocPjaDataProc
             }
 
             // Caso ocorra algum erro
-            catch (Exception exception1)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception exception = exception1;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
         }

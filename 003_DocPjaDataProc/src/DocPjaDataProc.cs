@@ -97,12 +97,11 @@ namespace DocPjaDataProc
                 // goTrace keep whatever was assigned before the failing read, so a partial read
                 // leaves mixed values.
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 Work.Server = "";
                 Work.UserPass = "";
                 Work.UserName = "";
                 Log.TraceLogForce("DocPjaDataProc", "Falha ao carregar arquivo de configuração");
-                Log.TraceLogForce("DocPjaDataProc", ex2.Message);
+                Log.TraceLogForce("DocPjaDataProc", ex.Message);
                 ProjectData.ClearProjectError();
             }
         }

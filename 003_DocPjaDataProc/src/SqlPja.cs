@@ -65,8 +65,7 @@ namespace DocPjaDataProc
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception ex2 = ex;
-                        Log.TraceLogForce("DocPjaDataProc", "Falha ao ler o log " + Arquivo + ". " + ex2.Message);
+                        Log.TraceLogForce("DocPjaDataProc", "Falha ao ler o log " + Arquivo + ". " + ex.Message);
                         try
                         {
                             Directory.CreateDirectory(WorkPath + @"\INCONSIST");
@@ -100,9 +99,8 @@ namespace DocPjaDataProc
                         catch (Exception ex)
                         {
                             ProjectData.SetProjectError(ex);
-                            Exception ex2 = ex;
                             Clientes.Add(Revenda.ToLower(), null);
-                            Log.TraceLogForce("DocPjaDataProc", "Falha ao carregar os clientes da revenda " + Revenda + ". " + ex2.Message);
+                            Log.TraceLogForce("DocPjaDataProc", "Falha ao carregar os clientes da revenda " + Revenda + ". " + ex.Message);
                             ProjectData.ClearProjectError();
                         }
                     }
@@ -113,8 +111,7 @@ namespace DocPjaDataProc
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Log.TraceLogForce("DocPjaDataProc", "Falha ao listar os logs em " + WorkPath + ". " + ex2.Message);
+                Log.TraceLogForce("DocPjaDataProc", "Falha ao listar os logs em " + WorkPath + ". " + ex.Message);
                 ProjectData.ClearProjectError();
             }
         }
@@ -171,8 +168,7 @@ namespace DocPjaDataProc
                                 catch (Exception ex)
                                 {
                                     ProjectData.SetProjectError(ex);
-                                    Exception ex2 = ex;
-                                    Log.TraceLogForce("DocPjaDataProc", "Falha ao bilhetar um job do log " + Item.Key + ". " + ex2.Message);
+                                    Log.TraceLogForce("DocPjaDataProc", "Falha ao bilhetar um job do log " + Item.Key + ". " + ex.Message);
                                     ProjectData.ClearProjectError();
                                 }
                             }
@@ -185,8 +181,7 @@ namespace DocPjaDataProc
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Log.TraceLogForce("DocPjaDataProc", "Falha ao processar o log " + Item.Key + ". " + ex2.Message);
+                    Log.TraceLogForce("DocPjaDataProc", "Falha ao processar o log " + Item.Key + ". " + ex.Message);
                     ProjectData.ClearProjectError();
                 }
             }
