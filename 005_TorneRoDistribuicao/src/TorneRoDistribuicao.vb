@@ -384,7 +384,7 @@ Public Class TorneRoDistribuicao
 
             Dim decryptedValue
             Dim bytesToBeDecrypted() As Byte
-            Dim passwordBytes() As Byte
+            Dim decryptedBytes() As Byte
             Dim QtdArquivos As Integer = 0
             For Each file In Directory.GetFiles(DistLocation, "INV_*.mps", SearchOption.AllDirectories)
                 Try
@@ -397,8 +397,8 @@ Public Class TorneRoDistribuicao
                                 Using ms As New IO.MemoryStream
                                     Using cryptostream As New CryptoStream(mstream, alg.CreateDecryptor, CryptoStreamMode.Read)
                                         moveBytes(cryptostream, ms)
-                                        passwordBytes = ms.ToArray
-                                        decryptedValue = Encoding.Unicode.GetString(passwordBytes)
+                                        decryptedBytes = ms.ToArray
+                                        decryptedValue = Encoding.Unicode.GetString(decryptedBytes)
                                     End Using
                                 End Using
                             End Using
@@ -482,7 +482,7 @@ Public Class TorneRoDistribuicao
 
             Dim decryptedValue
             Dim bytesToBeDecrypted() As Byte
-            Dim passwordBytes() As Byte
+            Dim decryptedBytes() As Byte
             Dim ThreadSleepOffSet As Integer = 0
 
 
@@ -507,8 +507,8 @@ Public Class TorneRoDistribuicao
                                 Using ms As New IO.MemoryStream
                                     Using cryptostream As New CryptoStream(mstream, alg.CreateDecryptor, CryptoStreamMode.Read)
                                         moveBytes(cryptostream, ms)
-                                        passwordBytes = ms.ToArray
-                                        decryptedValue = Encoding.Unicode.GetString(passwordBytes)
+                                        decryptedBytes = ms.ToArray
+                                        decryptedValue = Encoding.Unicode.GetString(decryptedBytes)
                                     End Using
                                 End Using
                             End Using
@@ -603,7 +603,7 @@ Public Class TorneRoDistribuicao
 
             Dim decryptedValue
             Dim bytesToBeDecrypted() As Byte
-            Dim passwordBytes() As Byte
+            Dim decryptedBytes() As Byte
             Dim QtdArquivos As Integer = 0
 
             For Each file In Directory.GetFiles(DistLocation, "CNT_*.mps", SearchOption.AllDirectories)
@@ -617,8 +617,8 @@ Public Class TorneRoDistribuicao
                                 Using ms As New IO.MemoryStream
                                     Using cryptostream As New CryptoStream(mstream, alg.CreateDecryptor, CryptoStreamMode.Read)
                                         moveBytes(cryptostream, ms)
-                                        passwordBytes = ms.ToArray
-                                        decryptedValue = Encoding.Unicode.GetString(passwordBytes)
+                                        decryptedBytes = ms.ToArray
+                                        decryptedValue = Encoding.Unicode.GetString(decryptedBytes)
                                     End Using
                                 End Using
                             End Using
@@ -628,25 +628,25 @@ Public Class TorneRoDistribuicao
                             Dim Segment As String = TXT(0).Trim
                             Dim Customer As String = TXT(1).Trim
                             Dim Leitura As String = TXT(2).Trim
-                            Dim Manufacter As String = TXT(3).Trim
-                            Dim Falancia As String = TXT(4).Trim
+                            Dim Serial As String = TXT(3).Trim
+                            Dim Tipo As String = TXT(4).Trim
                             Dim Contador As String = TXT(5).Trim
                             Dim Valor As Integer = TXT(6).Trim
 
-                            Dim Serial As String = ""
+                            Dim SearchProtocol As String = ""
                             Dim HostAgent As String = ""
                             Try
-                                Serial = TXT(7).Trim
+                                SearchProtocol = TXT(7).Trim
                                 HostAgent = TXT(8).Trim
                             Catch ex As Exception
 
                             End Try
 
-                            If Segment.ToLower.Equals("uniserv") And Falancia.ToLower.Equals("usagecounter") Then
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, "life", Valor, Serial, HostAgent)
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                            If Segment.ToLower.Equals("uniserv") And Tipo.ToLower.Equals("usagecounter") Then
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, "life", Valor, SearchProtocol, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             Else
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             End If
                             LinhasProcessadas = LinhasProcessadas + 1
                         Catch ex As Exception
@@ -695,7 +695,7 @@ Public Class TorneRoDistribuicao
 
             Dim decryptedValue
             Dim bytesToBeDecrypted() As Byte
-            Dim passwordBytes() As Byte
+            Dim decryptedBytes() As Byte
             Dim ThreadSleepOffSet As Integer = 0
 
             Dim FilesCollection As New System.Collections.ArrayList
@@ -719,8 +719,8 @@ Public Class TorneRoDistribuicao
                                 Using ms As New IO.MemoryStream
                                     Using cryptostream As New CryptoStream(mstream, alg.CreateDecryptor, CryptoStreamMode.Read)
                                         moveBytes(cryptostream, ms)
-                                        passwordBytes = ms.ToArray
-                                        decryptedValue = Encoding.Unicode.GetString(passwordBytes)
+                                        decryptedBytes = ms.ToArray
+                                        decryptedValue = Encoding.Unicode.GetString(decryptedBytes)
                                     End Using
                                 End Using
                             End Using
@@ -730,25 +730,25 @@ Public Class TorneRoDistribuicao
                             Dim Segment As String = TXT(0).Trim
                             Dim Customer As String = TXT(1).Trim
                             Dim Leitura As String = TXT(2).Trim
-                            Dim Manufacter As String = TXT(3).Trim
-                            Dim Falancia As String = TXT(4).Trim
+                            Dim Serial As String = TXT(3).Trim
+                            Dim Tipo As String = TXT(4).Trim
                             Dim Contador As String = TXT(5).Trim
                             Dim Valor As Integer = TXT(6).Trim
 
-                            Dim Serial As String = ""
+                            Dim SearchProtocol As String = ""
                             Dim HostAgent As String = ""
                             Try
-                                Serial = TXT(7).Trim
+                                SearchProtocol = TXT(7).Trim
                                 HostAgent = TXT(8).Trim
                             Catch ex As Exception
 
                             End Try
 
-                            If Segment.ToLower.Equals("uniserv") And Falancia.ToLower.Equals("usagecounter") Then
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, "life", Valor, Serial, HostAgent)
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                            If Segment.ToLower.Equals("uniserv") And Tipo.ToLower.Equals("usagecounter") Then
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, "life", Valor, SearchProtocol, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             Else
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             End If
                             LinhasProcessadas = LinhasProcessadas + 1
                         Catch ex As Exception
@@ -802,7 +802,7 @@ Public Class TorneRoDistribuicao
             alg.IV = pdb.GetBytes(16)
 
             Dim bytesToBeDecrypted() As Byte
-            Dim passwordBytes() As Byte
+            Dim decryptedBytes() As Byte
             Dim ThreadSleepOffSet As Integer = 0
 
             Dim FilesCollection As New System.Collections.ArrayList
@@ -828,8 +828,8 @@ Public Class TorneRoDistribuicao
                                 Using ms As New IO.MemoryStream
                                     Using cryptostream As New CryptoStream(mstream, alg.CreateDecryptor, CryptoStreamMode.Read)
                                         moveBytes(cryptostream, ms)
-                                        passwordBytes = ms.ToArray
-                                        decryptedValue = Encoding.Unicode.GetString(passwordBytes)
+                                        decryptedBytes = ms.ToArray
+                                        decryptedValue = Encoding.Unicode.GetString(decryptedBytes)
                                         DESCRIPTEDLIST.Add(decryptedValue)
                                     End Using
                                 End Using
@@ -844,25 +844,25 @@ Public Class TorneRoDistribuicao
                             Dim Segment As String = TXT(0).Trim
                             Dim Customer As String = TXT(1).Trim
                             Dim Leitura As String = TXT(2).Trim
-                            Dim Manufacter As String = TXT(3).Trim
-                            Dim Falancia As String = TXT(4).Trim
+                            Dim Serial As String = TXT(3).Trim
+                            Dim Tipo As String = TXT(4).Trim
                             Dim Contador As String = TXT(5).Trim
                             Dim Valor As Integer = TXT(6).Trim
 
-                            Dim Serial As String = ""
+                            Dim SearchProtocol As String = ""
                             Dim HostAgent As String = ""
                             Try
-                                Serial = TXT(7).Trim
+                                SearchProtocol = TXT(7).Trim
                                 HostAgent = TXT(8).Trim
                             Catch ex As Exception
 
                             End Try
 
-                            If Segment.ToLower.Equals("uniserv") And Falancia.ToLower.Equals("usagecounter") Then
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, "life", Valor, Serial, HostAgent)
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                            If Segment.ToLower.Equals("uniserv") And Tipo.ToLower.Equals("usagecounter") Then
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, "life", Valor, SearchProtocol, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             Else
-                                WriteCntFile(Segment, Customer, Leitura, Manufacter, Falancia, Contador, Valor, Serial, HostAgent)
+                                WriteCntFile(Segment, Customer, Leitura, Serial, Tipo, Contador, Valor, SearchProtocol, HostAgent)
                             End If
                             LinhasProcessadas = LinhasProcessadas + 1
                         Catch ex As Exception
@@ -1261,9 +1261,7 @@ Public Class TorneRoDistribuicao
         Dim Mes As String = DATAINFO(1).Trim
         Dim Dia As String = DATAINFO(0).Trim
 
-        Dim FORMATADO As String = Ano & "-" & Mes & "-" & Dia & " " & Hora
-
-        Return FORMATADO
+        Return Ano & "-" & Mes & "-" & Dia & " " & Hora
     End Function
 
     Private Function IsInsideFolder(ByVal baseFolder As String, ByVal target As String) As Boolean
