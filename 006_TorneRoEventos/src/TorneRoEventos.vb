@@ -451,8 +451,8 @@ Public Class TorneRoEventos
                     ' matches. If several rows match, the last one read wins. No match leaves
                     ' ClienteId at 0, which skips all writes.
                     CMD = New MySqlCommand("SELECT cliente.id_cliente, equipamento.id_equipamento FROM cliente, equipamento WHERE cliente.nome=@cliente AND cliente.status='a' and equipamento.cliente_id_cliente=cliente.id_cliente and equipamento.numero_serie=@numSerie and equipamento.ativa='a'", CONN)
-                    CMD.Parameters.AddWithValue("@cliente", Cliente.ToString)
-                    CMD.Parameters.AddWithValue("@numSerie", DeviceSerial.ToString)
+                    CMD.Parameters.AddWithValue("@cliente", Cliente)
+                    CMD.Parameters.AddWithValue("@numSerie", DeviceSerial)
                     DR = CMD.ExecuteReader
                     If DR.HasRows Then
                         While DR.Read
