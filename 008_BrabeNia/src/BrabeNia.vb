@@ -276,7 +276,7 @@ Public Class BrabeNia
                 Trace.TraceLog("BrabeNia_" & KeyDay, "Equipamentos encontrados no primeiro alerta: " & tbl.Rows.Count, True)
                 If tbl.Rows.Count > 0 Then
                     'itera
-                    Dim perc As Integer = 0
+                    Dim diasAviso As Integer = 0
                     Dim dest As String = ""
                     Dim assu As String = ""
                     'inicia arquivo
@@ -311,13 +311,13 @@ Public Class BrabeNia
                         ' Each row overwrites these, so the subject and recipient come from the
                         ' last row. With a single config row, every row carries the same threshold
                         ' and address.
-                        perc = row("CONFIG")
+                        diasAviso = row("CONFIG")
                         dest = row("EMAIL")
                     Next
                     'finaliza arquivo
                     wstream.Close()
                     'prepara e-mail
-                    assu = "DOC|MPS - ALERTA DE EQUIPAMENTOS SEM LEITURA [" & perc & " DIA(S)]"
+                    assu = "DOC|MPS - ALERTA DE EQUIPAMENTOS SEM LEITURA [" & diasAviso & " DIA(S)]"
                     ' Without an address the CSV stays on disk, but nothing is queued and no
                     ' marker is written. The path queued as attachment has doubled backslashes
                     ' collapsed: a root of "D:\Rel\" gives "D:\Rel\\AlertaEquipamento\...", which
@@ -370,7 +370,7 @@ Public Class BrabeNia
                 Trace.TraceLog("BrabeNia_" & KeyDay, "Equipamentos encontrados no primeiro alerta: " & tbl2.Rows.Count, True)
                 If tbl2.Rows.Count > 0 Then
                     'itera
-                    Dim perc As Integer = 0
+                    Dim diasAviso As Integer = 0
                     Dim dest As String = ""
                     Dim assu As String = ""
                     'inicia arquivo
@@ -403,13 +403,13 @@ Public Class BrabeNia
                          Format(CDate(row("LEITURA")), "yyyy-MM-dd HH:mm:ss") & _
                          ";" & _
                          row("DIAS_SEM_LEITURA").ToString.Replace(";", "").Replace(",", ""))
-                        perc = row("CONFIG")
+                        diasAviso = row("CONFIG")
                         dest = row("EMAIL")
                     Next
                     'finaliza arquivo
                     wstream.Close()
                     'prepara e-mail
-                    assu = "DOC|MPS - ALERTA DE EQUIPAMENTOS SEM LEITURA [" & perc & " DIA(S)]"
+                    assu = "DOC|MPS - ALERTA DE EQUIPAMENTOS SEM LEITURA [" & diasAviso & " DIA(S)]"
                     If dest <> "" Then
                         'envia e-mail
                         SetMail(dest, assu, _file.Replace("\\", "\"), db)
