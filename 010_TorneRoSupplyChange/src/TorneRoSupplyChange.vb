@@ -303,7 +303,7 @@ Public Class TorneRoSupplyChange
                 For Each troca In Resultado.Rows
                     ' A change counts as premature when the level left in the old supply is at or
                     ' above the configured threshold. With troca_prematura 20, a final level of 25
-                    ' is premature and 10 is not. The test at 352 is the exact complement, so a
+                    ' is premature and 10 is not. The notify-all test below is the exact complement, so a
                     ' row follows at most one branch.
                     If CInt(troca("CARGA_FINAL")) >= CInt(troca("TROCA_ANTECIPADA")) Then
                         ' "no_mail" is the sentinel the query puts in place of a null address. A
@@ -497,7 +497,7 @@ Public Class TorneRoSupplyChange
 
                 TraceLog("TorneRoSupplyChange_" & Base, "Abrindo conexão com o banco de envio de mail...", GravarTrace)
                 ' Queued mails go to the enviar_email database on the same server with the same
-                ' credentials. The connection must have been closed at 435 first.
+                ' credentials. The connection must have been closed above first.
                 CONN.ConnectionString = "server=" & SGDB.ToLower & ";uid=" & sgdbUser.ToLower & ";pwd=" & sgdbSenha & ";database=enviar_email"
                 CONN.Open()
                 TraceLog("TorneRoSupplyChange_" & Base, "Conexão OK!", GravarTrace)
