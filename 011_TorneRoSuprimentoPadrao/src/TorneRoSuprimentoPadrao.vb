@@ -187,12 +187,12 @@ Public Class TorneRoSuprimentoPadrao
                     If DataReader.HasRows Then
                         While DataReader.Read
                             Write_Reference_Xml(
-                            (CType(DataReader("fabricante"), Object)).ToString,
-                            (CType(DataReader("modelo_equipamento"), Object)).ToString,
-                            (CType(DataReader("material_tipo"), Object)).ToString,
-                            (CType(DataReader("material_cor"), Object)).ToString,
-                            (CType(DataReader("material_pn"), Object)).ToString,
-                            (CType(DataReader("material_capacidade"), Object)).ToString)
+                            DataReader("fabricante").ToString,
+                            DataReader("modelo_equipamento").ToString,
+                            DataReader("material_tipo").ToString,
+                            DataReader("material_cor").ToString,
+                            DataReader("material_pn").ToString,
+                            DataReader("material_capacidade").ToString)
                         End While
                     End If
                     DataReader.Close()
@@ -203,12 +203,12 @@ Public Class TorneRoSuprimentoPadrao
                     If DataReader.HasRows Then
                         While DataReader.Read
                             Delete_Reference_Xml(
-                            (CType(DataReader("fabricante"), Object)).ToString,
-                            (CType(DataReader("modelo_equipamento"), Object)).ToString,
-                            (CType(DataReader("material_tipo"), Object)).ToString,
-                            (CType(DataReader("material_cor"), Object)).ToString,
-                            (CType(DataReader("material_pn"), Object)).ToString,
-                            (CType(DataReader("material_capacidade"), Object)).ToString)
+                            DataReader("fabricante").ToString,
+                            DataReader("modelo_equipamento").ToString,
+                            DataReader("material_tipo").ToString,
+                            DataReader("material_cor").ToString,
+                            DataReader("material_pn").ToString,
+                            DataReader("material_capacidade").ToString)
                         End While
                     End If
                     DataReader.Close()
@@ -668,7 +668,7 @@ WHERE
             DataReader = command.ExecuteReader()
             If DataReader.HasRows Then
                 While DataReader.Read
-                    BancosSGBD.Add((CType(DataReader("Database"), Object)).ToString)
+                    BancosSGBD.Add(DataReader("Database").ToString)
                 End While
             End If
             ' The reader must be closed before EhPraCasdastrar runs its own command on the same
@@ -698,8 +698,7 @@ WHERE
     ''' </summary>
     Public Function Tempo_Exec(Start As DateTime) As String
         Try
-            Dim Tempo As TimeSpan = DateTime.Now.Subtract(Start)
-            Return Tempo.TotalMilliseconds.ToString("0.000000") & " ms"
+            Return DateTime.Now.Subtract(Start).TotalMilliseconds.ToString("0.000000") & " ms"
         Catch ex As Exception
             Return "Erro calculo tempo. " & ex.Message
         End Try
@@ -805,7 +804,7 @@ WHERE
                 While DataReader.Read
                     ' Visual Basic converts the value to Boolean: a non-zero number gives True and
                     ' zero gives False. A NULL throws and is treated as not enabled.
-                    Sim = CType(DataReader("spl_auto_cad"), Object)
+                    Sim = DataReader("spl_auto_cad")
                 End While
             End If
             DataReader.Close()
@@ -1021,7 +1020,7 @@ WHERE
             DataReader = command.ExecuteReader()
             If DataReader.HasRows Then
                 While DataReader.Read
-                    Id = CType(DataReader("id_tipo_material"), Object)
+                    Id = DataReader("id_tipo_material")
                 End While
             End If
             DataReader.Close()
@@ -1045,7 +1044,7 @@ WHERE
             DataReader = command.ExecuteReader()
             If DataReader.HasRows Then
                 While DataReader.Read
-                    Id = CType(DataReader("id_fabricante"), Object)
+                    Id = DataReader("id_fabricante")
                 End While
             End If
             DataReader.Close()
@@ -1134,7 +1133,7 @@ WHERE
             DataReader = command.ExecuteReader()
             If DataReader.HasRows Then
                 While DataReader.Read
-                    IdItem = CType(DataReader("id_item"), Object)
+                    IdItem = DataReader("id_item")
                 End While
             End If
             DataReader.Close()
