@@ -432,7 +432,7 @@ public class DbCache
             using var reader = command.ExecuteReader();
             while (reader.Read())
             {
-                var cacheInventoryData = new CachePrinterEvent
+                var cachePrinterEvent = new CachePrinterEvent
                 {
                     idClient = reader["id_cliente"] == DBNull.Value ? 0 : Convert.ToInt32(reader["id_cliente"]),
                     idDevice = reader["id_equipamento"] == DBNull.Value ? 0 : Convert.ToInt32(reader["id_equipamento"]),
@@ -443,7 +443,7 @@ public class DbCache
                 // Keyed by client name and device serial, so a later row with the same pair
                 // replaces the earlier one; rows whose name or serial was NULL all share the
                 // empty-string key for that part.
-                data[(cacheInventoryData.clientName, cacheInventoryData.deviceSerial)] = cacheInventoryData;
+                data[(cachePrinterEvent.clientName, cachePrinterEvent.deviceSerial)] = cachePrinterEvent;
             }
         }
         catch (Exception ex)

@@ -181,15 +181,15 @@ namespace MpsDeviceProcessor.Database
                     using var command = new MySqlCommand();
                     command.CommandTimeout = Global.Config.dbConfigCommandTimeout;
                     command.CommandText = "INSERT INTO eventos (id_cliente, id_equipamento, severity, code, group_evt, time_evt, descr, data_evento, data_proc) VALUES ";
-                    List<string> columnList = [];
+                    List<string> valuesList = [];
                     for(int i = 0; i < printerEvent.eventInfoList.Count; i++)
                     {
                         // Each row gets its own indexed parameter names; with two items, for
                         // example, they are @code_0 and @code_1, so no parameter name repeats
                         // within the statement.
-                        columnList.Add($"(@clienteId_{i}, @deviceId_{i}, @severity_{i}, @code_{i}, @grupo_{i}, @time_{i}, @descr_{i}, @dataevt_{i}, @dataproc_{i})");
+                        valuesList.Add($"(@clienteId_{i}, @deviceId_{i}, @severity_{i}, @code_{i}, @grupo_{i}, @time_{i}, @descr_{i}, @dataevt_{i}, @dataproc_{i})");
                     }
-                    command.CommandText += string.Join(", ", columnList);
+                    command.CommandText += string.Join(", ", valuesList);
                     for (int i = 0; i < printerEvent.eventInfoList.Count; i++)
                     {
                         command.Parameters.AddWithValue($"@clienteId_{i}", printerEvent.idClient);

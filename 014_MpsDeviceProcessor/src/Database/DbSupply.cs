@@ -263,7 +263,7 @@ namespace MpsDeviceProcessor.Database
         /// <summary>
         /// Deletes a single queue row by id, with the same deadlock retry as the list version.
         /// </summary>
-        public bool DeleteQueue(int idList)
+        public bool DeleteQueue(int id)
         {
             bool flag = false;
 
@@ -275,7 +275,7 @@ namespace MpsDeviceProcessor.Database
                     using MySqlCommand cmd = new MySqlCommand();
 
                     cmd.CommandTimeout = Config.dbConfigCommandTimeout;
-                    cmd.CommandText = "DELETE FROM mps_queue_supply WHERE id IN (" + String.Join(",", idList) + ");";
+                    cmd.CommandText = "DELETE FROM mps_queue_supply WHERE id IN (" + String.Join(",", id) + ");";
                     using MySqlConnection conn = cmd.Connection = dba.DataConnect();
                     cmd.ExecuteNonQuery();
                     flag = true;
@@ -1098,7 +1098,7 @@ namespace MpsDeviceProcessor.Database
                 {
                     while (dr.Read())
                     {
-                        var materyalType = new MaterialType
+                        var materialType = new MaterialType
                         {
                             id = dr["id_tipo_material"] == DBNull.Value ? 0 : Convert.ToInt32(dr["id_tipo_material"]),
                             type = dr["tipo"] as string ?? string.Empty,

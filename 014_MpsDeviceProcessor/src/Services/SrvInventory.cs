@@ -274,11 +274,11 @@ namespace MpsDeviceProcessor.Services
         {
             try
             {
-                var client = clientCache.Any(x => x.name == data.client);
+                var clientExists = clientCache.Any(x => x.name == data.client);
 
                 // The client must be in the partner's client cache before the device cache is
                 // checked.
-                if (!client) { return ValidateResult.delete; }
+                if (!clientExists) { return ValidateResult.delete; }
 
                 // Readings whose serial, model or brand contain these SNMP or collector error
                 // strings (compared in upper case) are discarded so they never become devices.
@@ -294,9 +294,7 @@ namespace MpsDeviceProcessor.Services
                     return ValidateResult.delete;
                 }
 
-                var cacheInventoryData = new CacheInventoryData();
-
-                cacheInventoryData = partnerInventoryCache.FirstOrDefault(x => x.nameClient == data.client && x.serialDevice == data.serial);
+                var cacheInventoryData = partnerInventoryCache.FirstOrDefault(x => x.nameClient == data.client && x.serialDevice == data.serial);
 
                 if (cacheInventoryData != null)
                 {
@@ -331,7 +329,7 @@ namespace MpsDeviceProcessor.Services
                         else if
                         (
                             cacheInventoryData.lastUpdateDevice != "-" &&
-                            Convert.ToDateTime(data.lastCollectTime) <= Convert.ToDateTime(cacheInventoryData.lastUpdateDevice)
+                            data.lastCollectTime <= Convert.ToDateTime(cacheInventoryData.lastUpdateDevice)
                         )
                         {
                             log.Add(LogType.warning, $"Data de coleta inferior à existente no banco - Parceiro: {data.partner}, Cliente: {data.idClient}, Device: {data.idDevice}, Data da coleta: {data.lastCollectTime}", "ValidateInventory");

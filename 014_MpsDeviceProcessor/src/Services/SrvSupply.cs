@@ -84,9 +84,9 @@ namespace MpsDeviceProcessor.Services
                         deleteIdList.AddRange(partnerGroup.Select(x => x.id));
                     }
 
-                    // Queue rows are deleted only when queueReaderMode is 0; in other modes the
-                    // queue is left as it is.
-                    if (deleteIdList.Count > 0 && Config.queueReaderMode == 0)
+                    // Queue rows are deleted only when queueReaderMode is database; in other modes
+                    // the queue is left as it is.
+                    if (deleteIdList.Count > 0 && Config.queueReaderMode == ReaderMode.database)
                     {
                         if (volumeControl)
                         {
@@ -584,8 +584,8 @@ namespace MpsDeviceProcessor.Services
                     }
         
                     int onePercent = Convert.ToInt32(supplyData.receivedSupply.capacity / 100.0);
-                    int energyUsed = Convert.ToInt32(onePercent * (supplyData.receivedSupply.levelIn - supplyData.receivedSupply.level));
-                    double pagesSpent = (double)(energyUsed * 0.05);
+                    int energyUsed = onePercent * (supplyData.receivedSupply.levelIn - supplyData.receivedSupply.level);
+                    double pagesSpent = energyUsed * 0.05;
         
                     result = (pagesSpent / (supplyData.receivedSupply.lastCount - supplyData.receivedSupply.firstCount)) * 100.0;
                 }
@@ -631,7 +631,7 @@ namespace MpsDeviceProcessor.Services
                     }
 
                     int energyLeft = (int)(supplyData.receivedSupply.capacity * (supplyData.receivedSupply.level / 100.0));
-                    double pagesLeft = (double)(energyLeft * 0.05);
+                    double pagesLeft = energyLeft * 0.05;
                     // Example: capacity 3000, level 40, coverage 5 gives 1200 units, 60 pages at 5
                     // percent, and 1200 pages available.
                     int pagesMaxAvailable = (int)(pagesLeft / (supplyData.receivedSupply.coverage / 100));
