@@ -159,10 +159,18 @@ Partial Public Class DorreLio
                     Trace.TraceLog("TorneRoSupplyService_Releitura_SPL_INFO", "Erro ao ler arquivo " & ArquivosLidos(INF), TraceWrite)
                     Trace.TraceLog("TorneRoSupplyService_Releitura_SPL_INFO", ex.Message, TraceWrite)
 
-                    ' Any failure in this iteration deletes the input file. This covers a missing
+                    ' Any failure in this iteration moves the input file to NAO LIDOS\ERROR. This covers a missing
                     ' node, a non-numeric counter or load, a date that cannot be parsed, a path
-                    ' rejected by CaminhoSob and a failed move. The file is not retried.
-                    My.Computer.FileSystem.DeleteFile(ArquivosLidos(INF))
+                    ' rejected by CaminhoSob and a failed move. If that move fails, the file stays in TEMP.
+                    Try
+                        Dim PastaErroTemp As String = DiscoRoot & "\NAO LIDOS\ERROR"
+                        If Directory.Exists(PastaErroTemp).Equals(False) Then Directory.CreateDirectory(PastaErroTemp)
+                        File.Move(ArquivosLidos(INF), PastaErroTemp & "\" & Path.GetFileNameWithoutExtension(ArquivosLidos(INF)) & "." & Format(Date.Now, "yyyyMMddHHmmssfff") & ".xml")
+                        Thread.Sleep(2)
+                    Catch ex2 As Exception
+                        Trace.TraceLog("TorneRoSupplyService_Releitura_SPL_INFO", "Falha ao mover arquivo com falha " & ArquivosLidos(INF), True)
+                        Trace.TraceLog("TorneRoSupplyService_Releitura_SPL_INFO", ex2.Message, True)
+                    End Try
                 End Try
 NextINF:
                 Register_Log("Triagem", "-", ArquivosLidos.Count, INF + 1, "-")
@@ -260,6 +268,8 @@ NextINF:
             End If
 
         Catch ex As Exception
+            Trace.TraceLog("TorneRoSupplyService_WriteNewSplFile", "Erro ao escrever arquivo SPL_DATABASE", True)
+            Trace.TraceLog("TorneRoSupplyService_WriteNewSplFile", ex.Message, True)
         End Try
 
         Dim Data As Date = CType(Leitura, Date)

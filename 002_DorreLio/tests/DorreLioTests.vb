@@ -62,9 +62,10 @@ Public Class DorreLioTests
         Sinf("SINF_B", -24 * 213, 80, "CART-A", 1000)
         Sinf("SINF_C", 54, 80, "CART-A", 1000)
         Sinf("SINF_D", 0, 80, "CART-A", 0)
+        File.WriteAllText(Path.Combine(Pasta, "TEMP", "SINF_E.xml"), "<SINF><REVENDA>" & Rev & "</REVENDA></SINF>")
         File.WriteAllText(Path.Combine(Pasta, "TEMP", "LOCK"), "")
         Servico.Releitura_SPL_INFO()
-        Assert.Equal(5, Arquivos("TEMP").Length)
+        Assert.Equal(6, Arquivos("TEMP").Length)
         File.Delete(Path.Combine(Pasta, "TEMP", "LOCK"))
         Servico.Releitura_SPL_INFO()
         Assert.Empty(Arquivos("TEMP"))
@@ -72,6 +73,7 @@ Public Class DorreLioTests
         Assert.True(File.Exists(Path.Combine(Pasta, "SPL_DATABASE", "BROTHER_MX-500_TONER_BLACK.xml")))
         Assert.Equal(2, Arquivos("NAO LIDOS", "DATE-TIME").Length)
         Assert.Single(Arquivos("NAO LIDOS", "ZERO-COUNTER"))
+        Assert.StartsWith("SINF_E.", Path.GetFileName(Arquivos("NAO LIDOS", "ERROR").Single))
     End Sub
 
     <Fact>
