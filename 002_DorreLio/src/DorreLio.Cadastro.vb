@@ -316,6 +316,7 @@ Partial Public Class DorreLio
             End If
 
         Catch ex As Exception
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Trace.TraceLog("TorneRoSupplyService_" & Revenda & "_" & Cliente, "Falha ao executar operaçao de debito em estoque", True)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda & "_" & Cliente, ex.Message, True)
             ' A database failure also returns "nao", so callers cannot tell it apart from an empty
@@ -357,6 +358,7 @@ Partial Public Class DorreLio
 
                 If DataReader.HasRows Then
                     Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ITEM LIFE ID  " & SplID & " já foi usado anteriormente", TraceWrite)
+                    SplID = Aleatorio.Next(1000000000, 2000000000)
                     SplBd = SplID
                 Else
                     Trace.TraceLog("TorneRoSupplyService_" & Revenda, "ITEM LIFE ID  " & SplID & " está disponivel", TraceWrite)
