@@ -110,7 +110,7 @@ Partial Public Class DorreLio
             Registrado = True
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_Registro_Troca_" & Revenda.ToUpper, "Falha ao registrar troca Registra_Troca()", True)
-            Trace.TraceLog("TorneRoSupplyServicTorneRoSupplyService_Registro_Troca_e_Registro_Troca" & Revenda.ToUpper, ex.Message, True)
+            Trace.TraceLog("TorneRoSupplyService_Registro_Troca_" & Revenda.ToUpper, ex.Message, True)
             Registrado = False
         End Try
         Return Registrado
@@ -369,8 +369,8 @@ Partial Public Class DorreLio
                     Return CoverageArea
                 Else
 
-                    Dim Supply_Mililiters_Per_Level As Integer = SuprimentoVolume / 100
-                    Dim Supply_Volume_Used_Mililiters As Integer = Supply_Mililiters_Per_Level * (Spl_Level_In - SupplyLevel)
+                    Dim Supply_Mililiters_Per_Level As Double = SuprimentoVolume / 100
+                    Dim Supply_Volume_Used_Mililiters As Double = Supply_Mililiters_Per_Level * (Spl_Level_In - SupplyLevel)
                     Dim Supply_Volume_Used_In_Grams As Double = Supply_Volume_Used_Mililiters * 0.05
                     CoverageArea = ((Supply_Volume_Used_In_Grams) / (SupplyPageCounter - Spl_First_Count)) * 100
                     Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Área de Cobertura: " & CoverageArea, TraceWrite)

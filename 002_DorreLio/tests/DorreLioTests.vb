@@ -112,6 +112,16 @@ Public Class DorreLioTests
         Assert.Equal("nao|0", Escalar(Banco, "SELECT CONCAT(origem,'|',(SELECT quantidade FROM estoque_suprimento)) FROM spl_change ORDER BY id DESC LIMIT 1"))
     End Sub
 
+    ' 2.5 per level over 10 levels is 1.25 g over 400 pages.
+    <Fact>
+    Public Sub CoberturaComCapacidadeForaDasCentenas()
+        Preparar("002-cobertura")
+        Executa(Banco, "UPDATE item SET capacidade = 250")
+        Sinf("SINF_0", 0, 80, "CART-A", 1000)
+        Le(2, 70, "CART-A", 1400)
+        Assert.Equal("0.31", Escalar(Banco, "SELECT CONCAT(spl_coverage) FROM spl_compare"))
+    End Sub
+
     <Fact>
     Public Sub VolumetriaSoPelosArquivosVol()
         Preparar("002-vol")
