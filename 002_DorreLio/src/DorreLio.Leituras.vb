@@ -14,8 +14,8 @@ Partial Public Class DorreLio
 
     ''' <summary>
     ''' Has two independent Ifs, not an If/ElseIf. The first records a reading whose level is the
-    ''' same or lower. The second either registers a replacement or, in its Else, deletes the file.
-    ''' That Else also runs for every reading the first block handled.
+    ''' same or lower. The second either registers a replacement or, in its ElseIf, deletes the file
+    ''' of a reading that rose by 1 or 2 points.
     ''' </summary>
     Public Sub Padrao(ArquivoXml As String)
 
@@ -108,7 +108,7 @@ Partial Public Class DorreLio
         End If
 
         ' A rise of more than 2 points counts as a cartridge replacement. Example: stored 40, read
-        ' 43 is a replacement, while read 42 falls to the Else and the file is only deleted, with
+        ' 43 is a replacement, while read 42 falls to the ElseIf and the file is only deleted, with
         ' no records written.
         If SupplyLoad > Spl_Level And (SupplyLoad - Spl_Level) > 2 Then
 
@@ -165,10 +165,10 @@ Partial Public Class DorreLio
                 End If
             End If
 
-        Else
+        ElseIf SupplyLoad > Spl_Level Then
 
-            ' Reached by every reading that is not a replacement, including those already handled
-            ' by the first block. Delete errors are ignored because the file may already be gone.
+            ' Reached by a reading whose level rose but not enough to count as a replacement.
+            ' Delete errors are ignored because the file may already be gone.
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "(SupplyLoad-Spl_Level>2) " & SupplyLoad & "-" & Spl_Level & "=" & SupplyLoad - Spl_Level, TraceWrite)
 
             Try
