@@ -213,6 +213,7 @@ Partial Public Class DorreLio
             Return SupplyCoverage
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_" + Revenda, "Falha ao buscar cobertura. " + ex.Message, TraceWrite)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Return SupplyCoverage
         End Try
 
@@ -244,6 +245,7 @@ Partial Public Class DorreLio
             Return SupplyLevel
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_" + Revenda, "Falha ao buscar nivel da ultima leitura. " + ex.Message, TraceWrite)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Return SupplyLevel
         End Try
 
@@ -276,6 +278,7 @@ Partial Public Class DorreLio
             Return SupplyHistory * 24
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_" + Revenda, "Falha ao buscar média historica. " + ex.Message, TraceWrite)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             ' Only the success path multiplies by 24. This path returns the value as read so far.
             Return SupplyHistory
         End Try
@@ -313,6 +316,7 @@ Partial Public Class DorreLio
 
         Catch ex As Exception
             Trace.TraceLog("TorneRoSupplyService_" + Revenda, "Falha ao buscar peso. Ambos serão ajustados para 50/50. " + ex.Message, True)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Me.PesoProd = 50
             Me.PesoHist = 50
 
