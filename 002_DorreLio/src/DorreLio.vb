@@ -57,6 +57,8 @@ Partial Public Class DorreLio
     Dim PesoHist As Integer
     Dim PesoProd As Integer
     Dim ClockSpl As System.Timers.Timer = New System.Timers.Timer
+    Dim Parando As Boolean = False
+    Dim TravaPassagem As New Object
     Dim SplVolControl As Boolean
     Dim ContadorRegistroLog As Integer
     Dim DiscoRoot As String
@@ -77,26 +79,36 @@ Partial Public Class DorreLio
     End Sub
     Protected Overrides Sub OnStop()
         Trace.TraceLog("TorneRoSupplyService", "Finalizando Serviço...", True)
-        ClockSpl.Enabled = False
-        ClockSpl.Dispose()
-        conn.Close()
+        SyncLock TravaPassagem
+            Parando = True
+            ClockSpl.Enabled = False
+            ClockSpl.Dispose()
+            conn.Close()
+        End SyncLock
         Trace.TraceLog("TorneRoSupplyService", "Serviço finalizado!", True)
     End Sub
     Public Sub Executar()
         ' The timer is off for the whole pass, so a slow pass cannot overlap the next tick.
-        ClockSpl.Enabled = False
-        ContadorRegistroLog = 0
-        ' When LoadConfig returns False, no stage runs, but the timer is still switched back on
-        ' below.
-        If LoadConfig.Equals(True) Then
-            Releitura_SPL_INFO()
-            SuprimentoChip()
-            SuprimentoProducao()
-        End If
-        ' The 5 s sleep plus the 5 s interval puts about 10 s between the end of one pass and the
-        ' start of the next.
-        Threading.Thread.Sleep(5000)
-        ClockSpl.Enabled = True
+        SyncLock TravaPassagem
+            If Parando Then Return
+            ClockSpl.Enabled = False
+            ContadorRegistroLog = 0
+            ' When LoadConfig returns False, no stage runs, but the timer is still switched back on
+            ' below.
+            Try
+                If LoadConfig.Equals(True) Then
+                    Releitura_SPL_INFO()
+                    SuprimentoChip()
+                    SuprimentoProducao()
+                End If
+            Catch ex As Exception
+                Trace.TraceLog("TorneRoSupplyService", "Erro durante o processamento: " & ex.ToString, True)
+            End Try
+            ' The 5 s sleep plus the 5 s interval puts about 10 s between the end of one pass and the
+            ' start of the next.
+            Threading.Thread.Sleep(5000)
+            ClockSpl.Enabled = True
+        End SyncLock
     End Sub
     Public Sub Executar_bkp()
         While (1)
