@@ -92,7 +92,7 @@ Public Class TorneRoDashBI
             Trace.TraceLog("TorneRoDash_BI", "Abrindo conexão com o banco " & Banco, TraceWrite)
             ' The server and user name are lowercased. The password and database name are used as
             ' given.
-            CONN.ConnectionString = "server=" & Servidor.ToLower() & ";uid=" & Usuario.ToLower() & ";pwd=" & Senha & ";database=" & Banco
+            CONN.ConnectionString = "server=" & Servidor.ToLower() & ";port=" & Porta & ";uid=" & Usuario.ToLower() & ";pwd=" & Senha & ";database=" & Banco
             CONN.Open()
             Trace.TraceLog("TorneRoDash_BI", "Conexão aberta!", TraceWrite)
             Return True
@@ -179,7 +179,7 @@ Public Class TorneRoDashBI
             ' No database is named here because this connection only lists schemas. System schemas
             ' and the named shared ones are skipped below, and every other schema is treated as a
             ' client base.
-            CONN.ConnectionString = "server=" & Servidor.ToLower() & ";uid=" & Usuario.ToLower() & ";pwd=" & Senha
+            CONN.ConnectionString = "server=" & Servidor.ToLower() & ";port=" & Porta & ";uid=" & Usuario.ToLower() & ";pwd=" & Senha
             CONN.Open()
             Trace.TraceLog("TorneRoDash_BI", "Conexão aberta!", TraceWrite)
 
