@@ -21,6 +21,11 @@ Module TorneRoSupplyNotify
     Private command As MySqlCommand
     Private DataReader As MySqlDataReader
 
+    ''' <summary>
+    ''' Set by SetMail when a mail could not be queued for the current notification.
+    ''' </summary>
+    Private falhaEnvio As Boolean
+
     Sub Main()
 
         TraceLog("TorneRoSupplyNotify", "Iniciando rotina!", True)
@@ -59,6 +64,8 @@ Module TorneRoSupplyNotify
                     If dataTable.Rows.Count > 0 Then
 
                         For Each row In dataTable.Rows
+
+                            falhaEnvio = False
 
                             '1. Buscando os email que receberão o email com o alerta
                             sSql = "SELECT DISTINCT (email) FROM notificacao_suprimento_email WHERE id_notificacao_suprimento = @id_notificacao_suprimento"
@@ -122,7 +129,7 @@ Module TorneRoSupplyNotify
                                                                     notificacao_suprimento_email
                                                                 WHERE
                                                                     id_notificacao_suprimento = @id_notificacao_suprimento
-                                                                        AND email = @email)
+                                                                        AND FIND_IN_SET(@email, REPLACE(REPLACE(LOWER(email), ';', ','), ' ', '')) > 0)
                                                         ORDER BY s.nome_site, eq.nome_equipamento ASC"
 
                                     command = New MySqlCommand(sSql, conn)
@@ -145,13 +152,16 @@ Module TorneRoSupplyNotify
 
                             ' The update runs after all recipients of this notification have been
                             ' queried, so each recipient's query still sees spl_notified = 0.
+                            ' It is skipped when a mail could not be queued, so the next run retries.
+                            If falhaEnvio Then Continue For
                             TraceLog("TorneRoSupplyNotify", "Setando notified = 1", True)
 
                             'Atualizando o campo spl_notifed = 1
-                            sSql = "UPDATE spl_prod SET spl_notified = 1 WHERE id_cliente = @id_cliente"
+                            sSql = "UPDATE spl_prod SET spl_notified = 1 WHERE id_cliente = @id_cliente AND spl_level <= @porcentagem"
                             TraceLog("TorneRoSupplyNotify", "SQL: " & vbCr & sSql, True)
                             command = New MySqlCommand(sSql, conn)
                             command.Parameters.AddWithValue("@id_cliente", row("id_cliente"))
+                            command.Parameters.AddWithValue("@porcentagem", row("porcentagem"))
                             command.ExecuteNonQuery()
                             command.Dispose()
 
@@ -607,9 +617,9 @@ Module TorneRoSupplyNotify
                 IO.Directory.CreateDirectory(Repositorio & "/" & partner & "/" & destinatario)
             End If
 
-            ' The file name carries the time down to the second, and the folder is per partner and
-            ' per recipient.
-            csvAttachFile = Repositorio & "/" & partner & "/" & destinatario & "/AlertaNivelSuprimentos_" & Format$(Date.Now, "yyyyMMddHHmmss") & ".csv"
+            ' The file name carries the time down to the second and a unique suffix, and the folder
+            ' is per partner and per recipient.
+            csvAttachFile = Repositorio & "/" & partner & "/" & destinatario & "/AlertaNivelSuprimentos_" & Format$(Date.Now, "yyyyMMddHHmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".csv"
 
             ' The mail is queued only when the CSV attachment was written; on failure nothing is
             ' inserted for this recipient.
@@ -633,6 +643,7 @@ Module TorneRoSupplyNotify
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller goes on to the next recipient.
             TraceLog("TorneRoSupplyNotify", "Falha ao setar e-mails. " & ex.Message, True)
+            falhaEnvio = True
         End Try
 
     End Sub
