@@ -204,6 +204,7 @@ Public Class TorneRoSupplyChange
             TraceLog("TorneRoSupplyChange", "Iniciando rotina buscando trocas...", True)
             TraceLog("TorneRoSupplyChange", "Total de bases: " & Bases.Count, True)
             For Each Base In Bases
+                Try
                 TraceLog("TorneRoSupplyChange", "=========================================================================", True)
                 TraceLog("TorneRoSupplyChange", "Processando " & Base, True)
 
@@ -295,8 +296,8 @@ Public Class TorneRoSupplyChange
                 ' than that is never fetched again.
                 CMD.Parameters.AddWithValue("@aPartirDe", Format(DateAdd(DateInterval.Day, -7, DateTime.Now), "yyyy-MM-dd HH:mm:ss"))
                 ' The reader is drained into a table and closed before the loop because MySQL
-                ' allows one open reader per connection, and MarcarLido runs UPDATEs on this same
-                ' CONN inside the loop.
+                ' allows one open reader per connection, and MarcarLido later runs UPDATEs on this
+                ' same CONN.
                 Resultado = ObterTabela(CMD.ExecuteReader)
                 TraceLog("TorneRoSupplyChange_" & Base, "Registros de troca para o periodo entre " & Format(DateAdd(DateInterval.Day, -7, DateTime.Now), "yyyy-MM-dd HH:mm:ss") & " e " & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & ": " & Resultado.Rows.Count, GravarTrace)
 
@@ -393,11 +394,6 @@ Public Class TorneRoSupplyChange
 
                     End If
 
-                    ' Every fetched row is marked here, premature or not, while CONN still points
-                    ' at the fleet base. Once alerta_mail is set, the WHERE clause excludes the
-                    ' row from later passes, and the second loop works only on the in-memory
-                    ' Resultado.
-                    MarcarLido(troca("ID"), Base)
                 Next
 
                 'ROTINA NOTIFICAR TODAS
@@ -533,12 +529,30 @@ Public Class TorneRoSupplyChange
                     TraceLog("TorneRoSupplyChange_" & Base, "Conexão finalizada!", GravarTrace)
                 End If
 
+                ' Every fetched row is marked, premature or not, only after the base's mails were
+                ' queued, with CONN back on the fleet base. Once alerta_mail is set, the WHERE
+                ' clause excludes the row from later passes.
+                CONN.ConnectionString = "server=" & SGDB.ToLower & ";uid=" & sgdbUser.ToLower & ";pwd=" & sgdbSenha & ";database=" & Base
+                CONN.Open()
+                For Each troca In Resultado.Rows
+                    MarcarLido(troca("ID"), Base)
+                Next
+                If CONN.State.Equals(ConnectionState.Open) Then
+                    CONN.Close()
+                End If
+
+                Catch ex As Exception
+                    TraceLog("TorneRoSupplyChange", "Falha ao processar " & Base & ". " & ex.Message, True)
+                    If CONN.State.Equals(ConnectionState.Open) Then
+                        CONN.Close()
+                    End If
+                End Try
             Next
             TraceLog("TorneRoSupplyChange", "=========================================================================", True)
             TraceLog("TorneRoSupplyChange", "Rotina finalizada!", True)
         Catch ex As Exception
-            ' An exception anywhere in the loop abandons the remaining bases for this pass. The
-            ' next tick starts again from the first base.
+            ' A failing base is logged inside the loop and the remaining bases still run, so
+            ' only an exception outside a base's processing ends the pass here.
             TraceLog("TorneRoSupplyChange", "Falha ao executar rotina. " & ex.Message, True)
         End Try
 

@@ -2,13 +2,14 @@ Imports Xunit
 
 Public Class SupplyChangeTests
 
-    ' A reseller base t010_trocas listed in bases.txt beside the exe (xunit may run a shadow copy): one client, one device, one
+    ' A reseller base t010_trocas listed in bases.txt beside the exe (xunit may run a shadow copy),
+    ' after a base that does not exist: one client, one device, one
     ' toner, config with premature threshold 20; one spl_view row and one spl_change row per level
     ' and age (days ago) given.
     Private Sub Prepara(notificarTodas As String, ParamArray trocas()() As Integer)
         RegistroBanco("ALBEBEX\MPS")
         Registro("ALBEBEX\MPS", "TorneRoSupplyChangeDebug", "False")
-        IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Global.TorneRoSupplyChange.TorneRoSupplyChange).Assembly.Location), "bases.txt"), "t010_trocas" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Global.TorneRoSupplyChange.TorneRoSupplyChange).Assembly.Location), "bases.txt"), "t010_falta" & vbLf & "t010_trocas" & vbLf)
         Executa("", IO.File.ReadAllText(IO.Path.Combine(Raiz, "database", "enviar_email.sql")))
         Executa("enviar_email", "DELETE FROM contato WHERE email LIKE '%@t010.example'")
         NovoBanco("t010_trocas")
