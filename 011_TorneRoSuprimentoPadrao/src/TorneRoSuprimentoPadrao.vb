@@ -1160,6 +1160,7 @@ WHERE
                 Dim TipoID As Integer = GetIdTipo(Parceiro, LinhaTabela("MAT_TIPO"))   'Obtem o ID do tipo
                 Dim VendorID As Integer = GetIdVendor(Parceiro, LinhaTabela("VENDOR")) 'Obtem o ID do fabricante
                 Dim ItemID As Integer = GetItemID(Parceiro, TipoID, LinhaTabela("MAT_COR").ToString.ToLower, LinhaTabela("PN"), VendorID, LinhaTabela("CAPACIDADE"))
+                If ItemID <= 0 Then Continue For
 
                 ' The existence test covers all four columns. The same item with another colour,
                 ' or another item for the same model, does not count as a match.
