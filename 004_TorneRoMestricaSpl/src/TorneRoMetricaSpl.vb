@@ -150,7 +150,7 @@ Public Class TorneRoMetricaSpl
             Trace.TraceLog("TorneRoMetricaSpl", "", TraceWrite)
             Trace.TraceLog("TorneRoMetricaSpl", "Abrindo conexão com o banco " & Banco, TraceWrite)
             ' Server and user are lowercased. The password and database name are used as given.
-            CONN.ConnectionString = "server=" & Servidor.ToLower & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=" & Banco
+            CONN.ConnectionString = "server=" & Servidor.ToLower & ";port=" & Porta & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=" & Banco
             CONN.Open()
             Trace.TraceLog("TorneRoMetricaSpl", "Conexão aberta!", TraceWrite)
             Return True
@@ -208,7 +208,7 @@ Public Class TorneRoMetricaSpl
 
             Trace.TraceLog("TorneRoMetricaSpl", "Abrindo conexão com " & Servidor, TraceWrite)
             ' No database is named here, because this connection only lists schemas.
-            CONN.ConnectionString = "server=" & Servidor.ToLower & ";uid=" & Usuario.ToLower & ";pwd=" & Senha
+            CONN.ConnectionString = "server=" & Servidor.ToLower & ";port=" & Porta & ";uid=" & Usuario.ToLower & ";pwd=" & Senha
             CONN.Open()
             Trace.TraceLog("TorneRoMetricaSpl", "Conexão aberta!", TraceWrite)
 

@@ -155,7 +155,7 @@ Public Class BrabeNia
             Trace.TraceLog("BrabeNia_" & KeyDay, "Buscando por bases de dados no SGBD " & Servidor, TraceWrite)
             'faz a conexao para buscar por todos os bancos
             Trace.TraceLog("BrabeNia_" & KeyDay, "Abrindo conexão com " & Servidor, TraceWrite)
-            CONN.ConnectionString = "server=" & Servidor.ToLower & ";uid=" & Usuario.ToLower & ";pwd=" & Senha
+            CONN.ConnectionString = "server=" & Servidor.ToLower & ";port=" & Porta & ";uid=" & Usuario.ToLower & ";pwd=" & Senha
             CONN.Open()
             Trace.TraceLog("BrabeNia_" & KeyDay, "Conexão aberta!", TraceWrite)
             ' SHOW DATABASES lists every schema the user can see, including system schemas and
@@ -210,7 +210,7 @@ Public Class BrabeNia
             Trace.TraceLog("BrabeNia_" & KeyDay, "Abrindo conexão com o banco " & Banco, True)
             ' The one CONN object serves every database by re-pointing its ConnectionString, so
             ' BuscaDispositivos closes it before calling this.
-            CONN.ConnectionString = "server=" & Servidor.ToLower & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=" & Banco
+            CONN.ConnectionString = "server=" & Servidor.ToLower & ";port=" & Porta & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=" & Banco
             CONN.Open()
             'conexao realizada
             Trace.TraceLog("BrabeNia_" & KeyDay, "Conexão aberta!", True)
@@ -472,7 +472,7 @@ Public Class BrabeNia
             Trace.TraceLog("BrabeNia_" & KeyDay, "Abrindo conexão com o banco de e-mails...", True)
             ' A separate connection is used because CONN stays pointed at the monitoring database
             ' and is reused for the second query after this returns.
-            CONNmail.ConnectionString = "server=" & Servidor.ToLower & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=enviar_email"
+            CONNmail.ConnectionString = "server=" & Servidor.ToLower & ";port=" & Porta & ";uid=" & Usuario.ToLower & ";pwd=" & Senha & ";database=enviar_email"
             CONNmail.Open()
             'conexao realizada
             Trace.TraceLog("BrabeNia_" & KeyDay, "Conexão aberta!", True)
