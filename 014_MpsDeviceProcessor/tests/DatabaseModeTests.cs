@@ -1,6 +1,7 @@
 using MpsDeviceProcessor.Database;
 using MpsDeviceProcessor.Global;
 using MpsDeviceProcessor.Services;
+using MpsDeviceProcessor.Models;
 using Xunit;
 using static MpsDeviceProcessor.Tests.TestSupport;
 
@@ -79,6 +80,20 @@ public class DatabaseModeTests
         // 600 pages left at 57 pages/h give 10 h; the history ends 10 days after the first date,
         // 214 h after the reading; the 50/50 blend gives 112 h.
         Assert.Equal("12.5 2024-05-07 02:00:00", Scalar(Partner, "SELECT CONCAT(spl_coverage, ' ', spl_date_end) FROM spl_compare"));
+    }
+
+    // 2.5 per level over 10 levels is 1.25 g over 400 pages.
+    [Fact]
+    public void Supply_Coverage_KeepsTheFractionOfTheCapacityPerLevel()
+    {
+        var data = new SupplyData();
+        data.receivedSupply.capacity = 250;
+        data.receivedSupply.levelIn = 80;
+        data.receivedSupply.level = 70;
+        data.receivedSupply.firstCount = 1000;
+        data.receivedSupply.lastCount = 1400;
+        data.lastSupply.level = 80;
+        Assert.Equal(0.31, new SrvSupply().CalculateCoverage(data));
     }
 
     [Fact]

@@ -583,8 +583,8 @@ namespace MpsDeviceProcessor.Services
                         return Math.Round(result, 2);
                     }
         
-                    int onePercent = Convert.ToInt32(supplyData.receivedSupply.capacity / 100.0);
-                    int energyUsed = onePercent * (supplyData.receivedSupply.levelIn - supplyData.receivedSupply.level);
+                    double onePercent = supplyData.receivedSupply.capacity / 100.0;
+                    double energyUsed = onePercent * (supplyData.receivedSupply.levelIn - supplyData.receivedSupply.level);
                     double pagesSpent = energyUsed * 0.05;
         
                     result = (pagesSpent / (supplyData.receivedSupply.lastCount - supplyData.receivedSupply.firstCount)) * 100.0;
