@@ -52,17 +52,17 @@ Public Class TorneRoService
         If (LoadConfig.Equals(False)) Then
         Else
 
-            If Directory.Exists(HDD & "\PROC").Equals(False) Then
-                Directory.CreateDirectory(HDD & "\PROC")
-                Log.TraceLog("TorneRoService", "Criado diretório 'PROC'", True)
-            End If
-
-            If Directory.Exists(HDD & "\INCONSIST").Equals(False) Then
-                Directory.CreateDirectory(HDD & "\INCONSIST")
-                Log.TraceLog("TorneRoService", "Criado diretório 'INCONSIST'", True)
-            End If
-
             Try
+                If Directory.Exists(HDD & "\PROC").Equals(False) Then
+                    Directory.CreateDirectory(HDD & "\PROC")
+                    Log.TraceLog("TorneRoService", "Criado diretório 'PROC'", True)
+                End If
+
+                If Directory.Exists(HDD & "\INCONSIST").Equals(False) Then
+                    Directory.CreateDirectory(HDD & "\INCONSIST")
+                    Log.TraceLog("TorneRoService", "Criado diretório 'INCONSIST'", True)
+                End If
+
                 Log.TraceLog("TorneRoService", "Iniciando ciclo", TraceWrite)
                 List = New ArrayList
                 List.Clear()
