@@ -448,6 +448,7 @@ Partial Public Class DorreLio
             ' failed.
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Falha em Valida_Ultima_Leitura_Banco", True)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, ex.Message, True)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Return False
 
         End Try
