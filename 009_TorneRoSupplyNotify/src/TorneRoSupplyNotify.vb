@@ -21,11 +21,6 @@ Module TorneRoSupplyNotify
     Private command As MySqlCommand
     Private DataReader As MySqlDataReader
 
-    ''' <summary>
-    ''' Set by SetMail when a mail could not be queued for the current notification.
-    ''' </summary>
-    Private falhaEnvio As Boolean
-
     Sub Main()
 
         TraceLog("TorneRoSupplyNotify", "Iniciando rotina!", True)
@@ -65,7 +60,7 @@ Module TorneRoSupplyNotify
 
                         For Each row In dataTable.Rows
 
-                            falhaEnvio = False
+                            Dim falhaEnvio As Boolean = False
 
                             '1. Buscando os email que receberão o email com o alerta
                             sSql = "SELECT DISTINCT (email) FROM notificacao_suprimento_email WHERE id_notificacao_suprimento = @id_notificacao_suprimento"
@@ -143,7 +138,7 @@ Module TorneRoSupplyNotify
                                     If supplies.Rows.Count > 0 Then
                                         ' A recipient with no matching supplies gets no mail and
                                         ' no file.
-                                        SetMail(supplies, destinatario, amb)
+                                        If SetMail(supplies, destinatario, amb).Equals(False) Then falhaEnvio = True
                                     End If
 
                                 Next
@@ -599,7 +594,7 @@ Module TorneRoSupplyNotify
 
     End Function
 
-    Sub SetMail(supplies As DataTable, destinatario As String, partner As String)
+    Function SetMail(supplies As DataTable, destinatario As String, partner As String) As Boolean
 
         Try
 
@@ -641,11 +636,13 @@ Module TorneRoSupplyNotify
             End If
 
         Catch ex As Exception
-            ' Errors are logged and not rethrown, so the caller goes on to the next recipient.
+            ' Errors are logged and not rethrown; False lets the caller go on to the next recipient
+            ' and leave this notification's supplies unflagged.
             TraceLog("TorneRoSupplyNotify", "Falha ao setar e-mails. " & ex.Message, True)
-            falhaEnvio = True
+            Return False
         End Try
 
-    End Sub
+        Return True
+    End Function
 
 End Module
