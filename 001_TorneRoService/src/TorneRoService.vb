@@ -174,7 +174,7 @@ Public Class TorneRoService
                                                     Log.TraceLog("TorneRoService", "Revenda Diretório: " & Path.GetDirectoryName(ListR(Posicao)), TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Revenda Arquivo: " & _Revenda, TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Movendo para pasta de inconsistências", TraceWrite)
-                                                    File.Move(FileInv(PosicaoInv), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileInv(PosicaoInv)) & "." & _Revenda & "." & Revenda & ".xml")
+                                                    File.Move(FileInv(PosicaoInv), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileInv(PosicaoInv)) & "." & Path.GetFileName(_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
                                                 End If
                                             Catch ex As Exception
                                                 Log.TraceLog("TorneRoService", "Falha ao carregar arquivo de inventário " & FileInv(PosicaoInv), True)
@@ -250,7 +250,7 @@ Public Class TorneRoService
                                                     Log.TraceLog("TorneRoService", "Revenda Diretório: " & Path.GetDirectoryName(FileCnt(PosicaoCnt)), TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Revenda Arquivo: " & _Revenda, TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Movendo para pasta de inconsistências", TraceWrite)
-                                                    File.Move(FileCnt(PosicaoCnt), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileCnt(PosicaoCnt)) & "." & _Revenda & "." & Revenda & ".xml")
+                                                    File.Move(FileCnt(PosicaoCnt), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileCnt(PosicaoCnt)) & "." & Path.GetFileName(_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
 
                                                 End If
                                             Catch ex As Exception
@@ -313,7 +313,7 @@ Public Class TorneRoService
                                                     Log.TraceLog("TorneRoService", "Revenda Diretório: " & Path.GetDirectoryName(FileSrv(PosicaoAgente)), TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Revenda Arquivo: " & _Revenda, TraceWrite)
                                                     Log.TraceLog("TorneRoService", "Movendo para pasta de inconsistências", TraceWrite)
-                                                    File.Move(FileSrv(PosicaoAgente), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileSrv(PosicaoAgente)) & "." & _Revenda & "." & Revenda & ".xml")
+                                                    File.Move(FileSrv(PosicaoAgente), HDD & "\INCONSIST\" & Path.GetFileNameWithoutExtension(FileSrv(PosicaoAgente)) & "." & Path.GetFileName(_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
 
                                                 End If
                                             Catch ex As Exception

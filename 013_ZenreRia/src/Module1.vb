@@ -211,7 +211,7 @@ Module Module1
                                             ' INCONSIST\INV_123.REVB.REVA.xml. If that name
                                             ' already exists, File.Move throws and the catch below
                                             ' deletes the source file.
-                                            File.Move(aINVFiles(i_INV), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aINVFiles(i_INV)) & "." & INV_Revenda & "." & Revenda & ".xml")
+                                            File.Move(aINVFiles(i_INV), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aINVFiles(i_INV)) & "." & System.IO.Path.GetFileName(INV_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
                                         End If
                                     Catch ex As Exception
                                         Log.TraceLog("TorneRoService", "Falha ao carregar arquivo de inventário " & aINVFiles(i_INV), True)
@@ -284,7 +284,7 @@ Module Module1
                                             Log.TraceLog("TorneRoService", "Revenda Diretório: " & System.IO.Path.GetDirectoryName(aCNTFiles(i_CNT)), TraceWrite)
                                             Log.TraceLog("TorneRoService", "Revenda Arquivo: " & CNT_Revenda, TraceWrite)
                                             Log.TraceLog("TorneRoService", "Movendo para pasta de inconsistências", TraceWrite)
-                                            File.Move(aCNTFiles(i_CNT), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aCNTFiles(i_CNT)) & "." & CNT_Revenda & "." & Revenda & ".xml")
+                                            File.Move(aCNTFiles(i_CNT), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aCNTFiles(i_CNT)) & "." & System.IO.Path.GetFileName(CNT_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
                                         End If
                                     Catch ex As Exception
                                         Log.TraceLog("TorneRoService", "Falha ao carregar arquivo de inventário " & aCNTFiles(i_CNT), True)
@@ -343,7 +343,7 @@ Module Module1
                                             Log.TraceLog("TorneRoService", "Revenda Diretório: " & System.IO.Path.GetDirectoryName(aAGTFiles(i_AGT)), TraceWrite)
                                             Log.TraceLog("TorneRoService", "Revenda Arquivo: " & AGT_Revenda, TraceWrite)
                                             Log.TraceLog("TorneRoService", "Movendo para pasta de inconsistências", TraceWrite)
-                                            File.Move(aAGTFiles(i_AGT), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aAGTFiles(i_AGT)) & "." & AGT_Revenda & "." & Revenda & ".xml")
+                                            File.Move(aAGTFiles(i_AGT), HDD & "\INCONSIST\" & System.IO.Path.GetFileNameWithoutExtension(aAGTFiles(i_AGT)) & "." & System.IO.Path.GetFileName(AGT_Revenda.Replace("\", "/")) & "." & Revenda & ".xml")
                                         End If
                                     Catch ex As Exception
                                         Log.TraceLog("TorneRoService", "Falha ao carregar arquivo de inventário de agente " & aAGTFiles(i_AGT), True)
