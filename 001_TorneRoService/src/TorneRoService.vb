@@ -243,6 +243,10 @@ Public Class TorneRoService
                                                         If ClienteAtivo.Equals(-1) Then
                                                             File.Delete(FileCnt(PosicaoCnt))
                                                         End If
+                                                        ' A zero or negative value of an active client is not recorded either.
+                                                        If ClienteAtivo > 0 Then
+                                                            File.Delete(FileCnt(PosicaoCnt))
+                                                        End If
                                                     End If
                                                 Else
 

@@ -111,10 +111,13 @@ Public MustInherit Class ImportacaoBase
     End Sub
 
     <Fact>
-    Public Sub ClienteInativoOuDesconhecidoDescartaArquivo()
+    Public Sub ClienteInativoOuDesconhecidoEContadorZeroDescartamArquivo()
         Ciclo("INV_1.xml", Inv("2025-03-10 08:00:00", "10.0.0.1", cliente:="INATIVO"), "INV_2.xml", Inv("2025-03-10 08:00:00", "10.0.0.1", cliente:="NINGUEM"))
         Assert.Empty(IO.Directory.GetFiles(Pasta))
         Assert.Equal("0", Valor("SELECT COUNT(*) FROM equipamento"))
+        Ciclo("INV_3.xml", Inv("2025-03-10 08:00:00", "10.0.0.1"), "CNT_1.xml", Cnt("2025-03-10 09:00:00", "TOTAL", 0))
+        Assert.Empty(IO.Directory.GetFiles(Pasta))
+        Assert.Equal("0", Valor("SELECT COUNT(*) FROM contador"))
     End Sub
 
     ' origem 1 takes no network readings, origem 2 no usb readings.

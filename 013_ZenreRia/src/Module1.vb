@@ -276,6 +276,9 @@ Module Module1
                                             Else
                                                 If rtnCliente.Equals(0) Then File.Delete(aCNTFiles(i_CNT))
                                                 If rtnCliente.Equals(-1) Then File.Delete(aCNTFiles(i_CNT))
+                                                ' A zero or negative value of an active customer is
+                                                ' not recorded either.
+                                                If rtnCliente > 0 Then File.Delete(aCNTFiles(i_CNT))
                                             End If
 
 
