@@ -274,6 +274,7 @@ Partial Public Class DorreLio
             ' Failure messages pass True instead of TraceWrite, unlike the step messages.
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Falha em Valida_Ultima_Leitura_Banco", True)
             Trace.TraceLog("TorneRoSupplyService_" & Revenda, ex.Message, True)
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Return False
 
         End Try

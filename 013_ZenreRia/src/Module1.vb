@@ -763,6 +763,7 @@ Module Module1
                 End If
                 Return True
             Catch ex As Exception
+                If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
                 Log.TraceLog("TorneRoService_Inventario_Equipamento", "Falha ao executar Inventario_Equipamento", True)
                 Log.TraceLog("TorneRoService_Inventario_Equipamento", "Revenda: " & Revenda & " | Cliente: " & Cliente, True)
                 Log.TraceLog("TorneRoService_Inventario_Equipamento", ex.Message, True)
@@ -1144,6 +1145,7 @@ Module Module1
                 End If
                 Return True
             Catch ex As Exception
+                If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
                 Log.TraceLog("TorneRoService_Inventario_Contadores", "Falha ao executar Inventario_Contadores", True)
                 Log.TraceLog("TorneRoService_Inventario_Contadores", "Revenda: " & Revenda & " | Cliente: " & Cliente, True)
                 Log.TraceLog("TorneRoService_Inventario_Contadores", ex.Message, True)
