@@ -262,11 +262,11 @@ Partial Public Class DorreLio
     ''' <summary>
     ''' Takes one unit of the item from the given stock and returns "sim" or "nao". The parameters
     ''' shadow the class fields SuprimentoItemID and EstoqueID. The log file name uses the Cliente
-    ''' field, so that field must already be set.
+    ''' field, so that field must already be set. The row written stays in SplEstoqueID for
+    ''' Estorna_Estoque.
     ''' </summary>
     Public Function Debita_Estoque(SuprimentoItemID As Integer, EstoqueID As Integer) As String
 
-        Dim SplEstoqueID As Integer
         Dim SplEstoqueQtd As Integer
         ' Both stay 0 on every "nao" path, so they hold balances only after a successful debit.
         PosDebito = 0
@@ -325,6 +325,21 @@ Partial Public Class DorreLio
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Gives back the unit that the last "sim" of Debita_Estoque took from the stock row it wrote.
+    ''' </summary>
+    Public Sub Estorna_Estoque()
+        Try
+            sqlCommand = "UPDATE estoque_suprimento SET quantidade = quantidade + 1 WHERE id_estoque_suprimento = @IdReg"
+            command = New MySqlCommand(sqlCommand, conn)
+            command.Parameters.AddWithValue("@IdReg", SplEstoqueID)
+            command.ExecuteNonQuery()
+        Catch ex As Exception
+            Trace.TraceLog("TorneRoSupplyService_" & Revenda & "_" & Cliente, "Falha ao devolver o item ao estoque", True)
+            Trace.TraceLog("TorneRoSupplyService_" & Revenda & "_" & Cliente, ex.Message, True)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Returns an ID for a supply item and records it in spl_control_id so it is not handed out

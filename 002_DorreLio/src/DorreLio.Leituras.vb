@@ -162,6 +162,10 @@ Partial Public Class DorreLio
                         Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Falha ao descartar leitura. " & ex.Message, TraceWrite)
 
                     End Try
+                ElseIf Estoque_Serial_Del.Equals("sim") Then
+                    ' The change was not recorded and the file stays for the next pass, which
+                    ' debits again, so the unit goes back to the stock.
+                    Estorna_Estoque()
                 End If
             End If
 
@@ -372,6 +376,10 @@ Partial Public Class DorreLio
                                 Trace.TraceLog("TorneRoSupplyService_" & Revenda, "Falha ao descartar leitura. " & ex.Message, TraceWrite)
 
                             End Try
+                        ElseIf Estoque_Serial_Del.Equals("sim") Then
+                            ' The change was not recorded and the file stays for the next pass, which
+                            ' debits again, so the unit goes back to the stock.
+                            Estorna_Estoque()
                         End If
                     End If
 

@@ -54,6 +54,7 @@ Partial Public Class DorreLio
     Dim Spl_Id_Item As Integer
     Dim PreDebito As Integer
     Dim PosDebito As Integer
+    Dim SplEstoqueID As Integer
     Dim PesoHist As Integer
     Dim PesoProd As Integer
     Dim ClockSpl As System.Timers.Timer = New System.Timers.Timer

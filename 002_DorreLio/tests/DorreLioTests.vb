@@ -112,6 +112,19 @@ Public Class DorreLioTests
         Assert.Equal("nao|0", Escalar(Banco, "SELECT CONCAT(origem,'|',(SELECT quantidade FROM estoque_suprimento)) FROM spl_change ORDER BY id DESC LIMIT 1"))
     End Sub
 
+    ' A change that can't be recorded gives its unit back, and the kept reading debits once when
+    ' it is recorded on the next pass.
+    <Fact>
+    Public Sub TrocaNaoRegistradaDevolveOEstoque()
+        Preparar("002-troca")
+        Le(0, 40, "CART-A", 1000)
+        Executa(Banco, "RENAME TABLE spl_change TO spl_change_off")
+        Le(1, 100, "CART-B", 1100)
+        Executa(Banco, "RENAME TABLE spl_change_off TO spl_change")
+        Servico.SuprimentoChip()
+        Assert.Equal("sim|5|4|4", Escalar(Banco, "SELECT CONCAT(origem,'|',pre_debito,'|',pos_debito,'|',(SELECT quantidade FROM estoque_suprimento)) FROM spl_change"))
+    End Sub
+
     ' 2.5 per level over 10 levels is 1.25 g over 400 pages.
     <Fact>
     Public Sub CoberturaComCapacidadeForaDasCentenas()
