@@ -321,10 +321,11 @@ Public Class BrabeNia
                     ' Without an address the CSV stays on disk, but nothing is queued and no
                     ' marker is written. The path queued as attachment has doubled backslashes
                     ' collapsed: a root of "D:\Rel\" gives "D:\Rel\\AlertaEquipamento\...", which
-                    ' is stored as "D:\Rel\AlertaEquipamento\...".
+                    ' is stored as "D:\Rel\AlertaEquipamento\...". The leading "\\" of a network
+                    ' share root is kept.
                     If dest <> "" Then
                         'envia e-mail
-                        SetMail(dest, assu, _file.Replace("\\", "\"), db)
+                        SetMail(dest, assu, _file.Substring(0, 1) & _file.Substring(1).Replace("\\", "\"), db)
                     Else
                         'sem email
                         Trace.TraceLog("BrabeNia_" & KeyDay, "Sem e-mail cadastrado!", True)
@@ -412,7 +413,7 @@ Public Class BrabeNia
                     assu = "DOC|MPS - ALERTA DE EQUIPAMENTOS SEM LEITURA [" & diasAviso & " DIA(S)]"
                     If dest <> "" Then
                         'envia e-mail
-                        SetMail(dest, assu, _file.Replace("\\", "\"), db)
+                        SetMail(dest, assu, _file.Substring(0, 1) & _file.Substring(1).Replace("\\", "\"), db)
                     Else
                         'sem email
                         Trace.TraceLog("BrabeNia_" & KeyDay, "Sem e-mail cadastrado!", True)

@@ -40,13 +40,19 @@ Public Class BrabeNiaTests
 
     <Fact>
     Public Sub PrimeiroESegundoAvisoSoNosSeusDias()
-        IO.Directory.CreateDirectory(IO.Path.Combine(Prepara(2, 3, 5, 2), "AlertaEquipamento", "t008_alerta"))
+        Dim pasta As String = Prepara(2, 3, 5, 2)
+        IO.Directory.CreateDirectory(IO.Path.Combine(pasta, "AlertaEquipamento", "t008_alerta"))
+        ' The root written as a network share, \\tmp\..., which Mono maps to the same folder.
+        Dim compartilhada As String = "\" & pasta.Replace("/", "\")
+        Registro("ALBEBEX\MPS", "TorneRoServiceRoot", compartilhada)
         Dim servico As New Global.BrabeNia.BrabeNia
         servico.CarregaConfiguracoes()
         servico.BuscaDispositivos("t008_alerta", Format(Date.Today.AddDays(-1), "yyyy-MM-dd"))
         Assert.Equal(2L, Fila())
         Dim primeiro As String = Escalar("enviar_email", "SELECT anexo FROM contato WHERE email = 't008@alerta.example' AND assunto LIKE '%[2 DIA(S)]'")
         Dim segundo As String = Escalar("enviar_email", "SELECT anexo FROM contato WHERE email = 't008@alerta.example' AND assunto LIKE '%[5 DIA(S)]'")
+        Assert.StartsWith(compartilhada & "\AlertaEquipamento\", primeiro)
+        Assert.StartsWith(compartilhada & "\AlertaEquipamento\", segundo)
         Assert.Equal(2, IO.File.ReadAllLines(primeiro).Length)
         Assert.Contains(";D2;", IO.File.ReadAllText(primeiro))
         Assert.Equal(2, IO.File.ReadAllLines(segundo).Length)
