@@ -706,12 +706,12 @@ namespace MpsDeviceProcessor.Database
 
                     cmd.CommandTimeout = Config.dbConfigCommandTimeout;
                     cmd.CommandText = "UPDATE spl_view SET spl_last_date=@LastDate, spl_last_count=@LastCount, spl_coverage=@Cover, spl_date_end=@DateEnd, spl_printed_pages=@Pages WHERE id=@LastID";
-                    cmd.Parameters.AddWithValue("@LastID", data.client);
-                    cmd.Parameters.AddWithValue("@LastDate", data.client);
-                    cmd.Parameters.AddWithValue("@LastCount", data.client);
-                    cmd.Parameters.AddWithValue("@Cover", data.client);
-                    cmd.Parameters.AddWithValue("@DateEnd", data.client);
-                    cmd.Parameters.AddWithValue("@Pages", data.client);
+                    cmd.Parameters.AddWithValue("@LastID", data.id);
+                    cmd.Parameters.AddWithValue("@LastDate", data.lastDate);
+                    cmd.Parameters.AddWithValue("@LastCount", data.lastCount);
+                    cmd.Parameters.AddWithValue("@Cover", data.coverage);
+                    cmd.Parameters.AddWithValue("@DateEnd", data.dateEnd);
+                    cmd.Parameters.AddWithValue("@Pages", data.printedPages);
                     using MySqlConnection conn = cmd.Connection = dba.PartnerConnect(data.partner);
                     cmd.ExecuteNonQuery();
                     flag = true;
